@@ -28,6 +28,41 @@ Partial Public Class frmMain
         End If
     End Sub
 
+    Public Sub RaisePlaybackError(ByVal intLine As Integer, ByVal strErrorMessage As String)
+        ' Like a parsing error, auto-close mode closes the form instead of reporting anything.
+        If Me.booSwitchAutoClose = True Then
+            Me.Close()
+        Else
+            With Me.sciSequence
+                .IndicatorCurrent = 8
+                .IndicatorFillRange(.Lines(intLine).Position, .Lines(intLine).Length)
+            End With
+            Me.UpdateStatusBar(String.Format("Error on line {0}: {1}", intLine + 1, strErrorMessage))
+        End If
+        Me.booPlaybackError = True
+    End Sub
+
+    ''' <summary>
+    ''' Turns a name from ParseColourName into a colour. The mixed LED colours are mixed as the LED
+    ''' code mixes them, and No is transparent.
+    ''' </summary>
+    Public Function ColorFromColourName(ByVal ColourName As String) As Color
+        Select Case ColourName
+            Case "No" : Return Color.Transparent
+            Case "Grey" : Return Color.Gray
+            Case "Violet" : Return Color.FromArgb(127, 0, 255)
+            Case "PaleGreen" : Return Color.FromArgb(127, 255, 0)
+            Case "PaleBlue" : Return Color.FromArgb(0, 127, 255)
+            Case "Orange" : Return Color.FromArgb(255, 127, 0)
+            Case "Pink" : Return Color.FromArgb(255, 0, 127)
+        End Select
+        If ColourName.StartsWith("#") Then
+            Return ColorTranslator.FromHtml(ColourName)
+        Else
+            Return Color.FromName(ColourName)
+        End If
+    End Function
+
     ''' <summary>
     ''' Matching ignores case. Unknown input gives String.Empty, and Nothing throws on ToUpper.
     ''' </summary>

@@ -132,6 +132,52 @@ Partial Public Class frmMain
     ' Display window
     Private objDisplay As New frmDisplay
 
+    Public Enum enuProgramState
+        Editing
+        PrePlayParsing
+        PrePlayConnecting
+        Playing
+    End Enum
+
+    Public Enum enuUserAction
+        None
+        [New]
+        Open
+        Save
+        SaveAs
+        [Stop]
+        Start
+        [Continue]
+        [Step]
+        Preview
+    End Enum
+
+    Public Enum enuBoardType
+        [Default]
+        Mega
+        Uno
+    End Enum
+
+    Public Enum enuDeviceType
+        Button
+        LED
+        MeccanoidLED
+        MeccanoidServoLED
+        MeccanoidServoMotor
+        Motor
+        Potentiometer
+        Relay
+        Solenoid
+        StepperMotor
+        Switch
+        UltrasonicDistanceSensor
+    End Enum
+
+    Public Enum enuLabelType
+        Label
+        Subroutine
+    End Enum
+
 #End Region
 
 #Region "Controls"
@@ -238,6 +284,8 @@ Partial Public Class frmMain
                 Else
                     ' The caret position is saved before the editor is disabled for playback.
                     intCurrentPosition = sciSequence.CurrentPosition
+                    booPlaybackError = False
+                    booWaiting = False
                     sciSequence.Enabled = False
                     intProgramState = enuProgramState.PrePlayConnecting
                 End If

@@ -1,0 +1,7 @@
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Private Sub ParseSequence()
+    End Sub
+
+End Class
