@@ -124,6 +124,7 @@ Namespace ScintillaNET
         Private ReadOnly arrMargins As New Dictionary(Of Integer, Margin)
         Private ReadOnly pnlMargin As New Panel With {.Dock = DockStyle.Left, .Width = 0, .BackColor = SystemColors.Control}
         Private intStylingPosition As Integer
+        Private ReadOnly arrHiddenFormats As New List(Of Action)
 
         Public Lexer As Lexer = Lexer.Container
         Public UseTabs As Boolean = True
@@ -268,7 +269,14 @@ Namespace ScintillaNET
         Private Sub OnRange(position As Integer, length As Integer, actFormat As Action)
             position = Math.Max(0, Math.Min(position, TextLength))
             length = Math.Min(length, TextLength - position)
+            ' A line end takes no format (Mono's box carries it on to the next line).
+            If length > 0 AndAlso Text(position + length - 1) = ChrW(10) Then length -= 1
             If length <= 0 Then Exit Sub
+            ' A hidden RichTextBox drops formats; they are put on when it shows.
+            If Not Visible Then
+                arrHiddenFormats.Add(Sub() OnRange(position, length, actFormat))
+                Exit Sub
+            End If
             Dim intStart = SelectionStart, intLength = SelectionLength
             [Select](position, length)
             actFormat()
@@ -297,7 +305,20 @@ Namespace ScintillaNET
             End If
         End Sub
 
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            MyBase.OnVisibleChanged(e)
+            If Visible Then
+                Dim arrFormats = arrHiddenFormats.ToArray()
+                arrHiddenFormats.Clear()
+                For Each actFormat In arrFormats
+                    actFormat()
+                Next
+            End If
+        End Sub
+
         Protected Overrides Sub OnTextChanged(e As EventArgs)
+            ' Formats kept for showing belong to the text that was replaced.
+            arrHiddenFormats.Clear()
             MyBase.OnTextChanged(e)
             pnlMargin.Invalidate()
         End Sub
