@@ -27,6 +27,7 @@ Partial Public Class frmMain
                 objSerialPort.PortName = arrPortNames(intConnectionPort)
                 objSerialPort.BaudRate = 115200
                 objSerialPort.NewLine = vbLf
+                objSerialPort.ReadTimeout = 200
                 objSerialPort.Open()
                 Dim objReaderThread As New Thread(AddressOf ReadSerialPort)
                 objReaderThread.IsBackground = True
@@ -50,10 +51,10 @@ Partial Public Class frmMain
                 intConnectionPort += 1
                 intConnectionAttempt = 0
             Else
-                objSerialPort.Write("VER" & vbLf)
                 SyncLock objLock
                     booSerialPortLineReceived = False
                 End SyncLock
+                objSerialPort.Write("VER" & vbLf)
             End If
         Catch ex As Exception
             ' A port that cannot be opened or written is passed over.
@@ -66,16 +67,21 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Reads the board's replies on a background thread, one line at a time, until the port
-    ''' closes (Mono never raises DataReceived).
+    ''' closes (Mono never raises DataReceived). The read timeout lets the thread end with the
+    ''' program.
     ''' </summary>
     Private Sub ReadSerialPort(objPort As Object)
+        Dim objReadPort As SerialPort = CType(objPort, SerialPort)
         Try
-            Do
-                Dim strLine As String = CType(objPort, SerialPort).ReadLine().Trim
-                SyncLock objLock
-                    strSerialPortReceivedLine = strLine
-                    booSerialPortLineReceived = True
-                End SyncLock
+            Do While objReadPort.IsOpen
+                Try
+                    Dim strLine As String = objReadPort.ReadLine().Trim
+                    SyncLock objLock
+                        strSerialPortReceivedLine = strLine
+                        booSerialPortLineReceived = True
+                    End SyncLock
+                Catch ex As TimeoutException
+                End Try
             Loop
         Catch
         End Try
