@@ -191,7 +191,8 @@ Namespace ScintillaNET
 
         Public Property SelectionEnd As Integer
             Get
-                Return SelectionStart + SelectionLength
+                ' Mono's SelectionLength counts a line end twice; the selected text does not.
+                Return SelectionStart + SelectedText.Length
             End Get
             Set(value As Integer)
                 If value < SelectionStart Then SelectionStart = value
@@ -216,7 +217,7 @@ Namespace ScintillaNET
         End Function
 
         Public Sub InsertText(position As Integer, text As String)
-            Dim intStart = SelectionStart, intLength = SelectionLength
+            Dim intStart = SelectionStart, intLength = SelectedText.Length
             [Select](position, 0)
             SelectedText = text
             If intStart >= position Then intStart += text.Length Else If intStart + intLength > position Then intLength += text.Length
@@ -224,7 +225,7 @@ Namespace ScintillaNET
         End Sub
 
         Public Sub DeleteRange(position As Integer, length As Integer)
-            Dim intStart = SelectionStart, intEnd = SelectionStart + SelectionLength
+            Dim intStart = SelectionStart, intEnd = SelectionEnd
             [Select](position, length)
             SelectedText = String.Empty
             If intStart > position Then intStart = Math.Max(position, intStart - length)
@@ -277,7 +278,7 @@ Namespace ScintillaNET
                 arrHiddenFormats.Add(Sub() OnRange(position, length, actFormat))
                 Exit Sub
             End If
-            Dim intStart = SelectionStart, intLength = SelectionLength
+            Dim intStart = SelectionStart, intLength = SelectedText.Length
             [Select](position, length)
             actFormat()
             [Select](intStart, intLength)

@@ -1,0 +1,133 @@
+Public Class EditorTests
+
+    Private Function SequenceFile(strName As String, strText As String) As String
+        Dim strPath As String = Path.Combine(Folder, strName)
+        File.WriteAllText(strPath, strText)
+        Return strPath
+    End Function
+
+    <Fact>
+    Public Sub NewClearsTheSequenceAfterTheQuestion()
+        Dim objForm As Form = NewMainForm("Wait 1 seconds")
+        Editor(objForm).Text = "Wait 2 seconds"
+        Dim strCaption As String = Answer("Yes", Sub() PressKey(Editor(objForm), Keys.Control Or Keys.N))
+        Assert.Equal("Create New Sequence", strCaption)
+        Pump(Function() objForm.Text = "New Sequence - SyvoTor")
+        Assert.Equal("", Editor(objForm).Text)
+    End Sub
+
+    <Fact>
+    Public Sub OpenReadsTheFileAndNamesIt()
+        Dim objForm As Form = NewMainForm()
+        Dim strPath As String = SequenceFile("lamp.seq", "Connect LED lamp to pin 13" & vbLf & "Activate lamp")
+        Invoke(objForm, "OpenSequence", strPath)
+        Assert.Equal("lamp - SyvoTor", objForm.Text)
+        Assert.Equal("Connect LED lamp to pin 13" & vbLf & "Activate lamp", Editor(objForm).Text)
+        Assert.Equal(strPath, Setting("LastSequencePath"))
+    End Sub
+
+    <Fact>
+    Public Sub OpenOfAnUnreadableFileGivesItsMessage()
+        Dim objForm As Form = NewMainForm()
+        Assert.Equal("Open Sequence", Answer("OK", Sub() Invoke(objForm, "OpenSequence", Path.Combine(Folder, "missing.seq"))))
+        Assert.Equal("SyvoTor", objForm.Text)
+    End Sub
+
+    <Fact>
+    Public Sub DropAcceptsOneSequenceFileOnly()
+        Dim objForm As Form = NewMainForm()
+        Dim strPath As String = SequenceFile("dropped.seq", "Wait 1 seconds")
+        Dim fncEnter = Function(arrFiles As String())
+                           Dim objArgs As New DragEventArgs(New DataObject(DataFormats.FileDrop, arrFiles), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+                           Invoke(objForm, "OnDragEnter", objArgs)
+                           Return objArgs
+                       End Function
+        Assert.Equal(DragDropEffects.None, fncEnter({Path.Combine(Folder, "notes.txt")}).Effect)
+        Assert.Equal(DragDropEffects.None, fncEnter({strPath, strPath}).Effect)
+        Dim objDrop As DragEventArgs = fncEnter({strPath})
+        Assert.Equal(DragDropEffects.Copy, objDrop.Effect)
+        Invoke(objForm, "OnDragDrop", objDrop)
+        Assert.Equal("dropped - SyvoTor", objForm.Text)
+    End Sub
+
+    <Fact>
+    Public Sub SaveWritesTheFileAndRemembersIt()
+        Dim objForm As Form = NewMainForm()
+        Dim strPath As String = Path.Combine(Folder, "saved.seq")
+        SetMember(objForm, "strSequencePath", strPath)
+        Editor(objForm).Text = "Wait 3 seconds"
+        PressKey(Editor(objForm), Keys.Control Or Keys.S)
+        Pump(Function() Status(objForm) = "Sequence saved")
+        Assert.Equal("Wait 3 seconds", File.ReadAllText(strPath))
+        Assert.Equal(strPath, Setting("LastSequencePath"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveThatFailsGivesItsMessage()
+        Dim objForm As Form = NewMainForm()
+        SetMember(objForm, "strSequencePath", Path.Combine(Folder, "no such folder", "x.seq"))
+        Editor(objForm).Text = "Wait 3 seconds"
+        Assert.Equal("Save Sequence", Answer("OK", Sub() Invoke(objForm, "SaveSequence")))
+        Assert.Equal("", Member(objForm, "strSequencePath"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsTakesTheNewPath()
+        Dim objForm As Form = NewMainForm()
+        Dim strPath As String = Path.Combine(Folder, "renamed.seq")
+        File.Delete(strPath)
+        Editor(objForm).Text = "Wait 4 seconds"
+        Answer("Save", Sub() PressKey(Editor(objForm), Keys.Control Or Keys.Shift Or Keys.S), strPath)
+        Pump(Function() Status(objForm) = "Sequence saved")
+        Assert.Equal("Wait 4 seconds", File.ReadAllText(strPath))
+        Assert.Equal("renamed - SyvoTor", objForm.Text)
+        Assert.Equal(strPath, Setting("LastSequencePath"))
+    End Sub
+
+    <Fact>
+    Public Sub CtrlMinusCommentsAndUncommentsTheSelectedLines()
+        Dim objForm As Form = NewMainForm("Wait 1 seconds" & vbLf & "Wait 2 seconds" & vbLf & "Wait 3 seconds")
+        Dim objEditor = Editor(objForm)
+        objEditor.SelectionStart = 0
+        objEditor.SelectionEnd = objEditor.Lines(2).Position
+        PressKey(objEditor, Keys.Control Or Keys.OemMinus)
+        Assert.Equal("--Wait 1 seconds" & vbLf & "--Wait 2 seconds" & vbLf & "Wait 3 seconds", objEditor.Text)
+        PressKey(objEditor, Keys.Control Or Keys.OemMinus)
+        Assert.Equal("Wait 1 seconds" & vbLf & "Wait 2 seconds" & vbLf & "Wait 3 seconds", objEditor.Text)
+    End Sub
+
+    <Fact>
+    Public Sub F11MaximizesAndRestoresTheDisplayWindow()
+        Dim objForm As Form = NewMainForm()
+        Dim objDisplay As Form = CType(Member(objForm, "objDisplay"), Form)
+        PressKey(Editor(objForm), Keys.F11)
+        Assert.True(objDisplay.Visible)
+        Assert.Equal(FormWindowState.Maximized, objDisplay.WindowState)
+        PressKey(Editor(objForm), Keys.F11)
+        Assert.Equal(FormWindowState.Normal, objDisplay.WindowState)
+    End Sub
+
+    <Fact>
+    Public Sub CtrlLWritesTheLogUnderTheDocumentsFolder()
+        Dim objForm As Form = NewMainForm()
+        PressKey(Editor(objForm), Keys.Control Or Keys.L)
+        Dim strLogPath As String = CStr(Member(objForm, "strLogPath"))
+        Assert.True(CType(Member(objForm, "btnLog"), ToolStripButton).Available)
+        Invoke(objForm, "StopAction")
+        Assert.Contains("Action: Stop", File.ReadAllText(strLogPath))
+        Assert.True(File.Exists(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "SyvoTor Logs", Path.GetFileName(strLogPath.Replace("\", "/")))))
+        PressKey(Editor(objForm), Keys.Control Or Keys.L)
+        Assert.Equal("", Member(objForm, "strLogPath"))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingKeepsTheWindowSize()
+        Dim objForm As Form = NewMainForm()
+        objForm.Size = New Size(700, 431)
+        objForm.Close()
+        Assert.Equal(700, Setting("WindowWidth"))
+        Assert.Equal(431, Setting("WindowHeight"))
+        Assert.False(Setting("WindowIsMaximized"))
+    End Sub
+
+End Class
