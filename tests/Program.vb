@@ -38,6 +38,12 @@ Friend Module Program
     Public Function NewMainForm(Optional strText As String = "") As Form
         Directory.CreateDirectory(Folder)
         Dim objForms As Object = Member(GetType(SyvoTor.frmMain).Assembly.GetType("SyvoTor.My.MyProject"), "Forms")
+        ' The last test's form lets go of the board, which restarts as an Arduino does.
+        Dim objPort As IO.Ports.SerialPort = CType(Member(Member(objForms, "frmMain"), "objSerialPort"), IO.Ports.SerialPort)
+        If objPort.IsOpen Then
+            objPort.Close()
+            Threading.Thread.Sleep(500)
+        End If
         SetMember(objForms, "frmMain", Nothing)
         Dim objForm As Form = CType(Member(objForms, "frmMain"), Form)
         Invoke(objForm, "CreateHandle")
@@ -55,7 +61,7 @@ Friend Module Program
     End Function
 
     Public Function Status(objForm As Form) As String
-        Return CStr(CType(Member(objForm, "lblStatus"), ToolStripStatusLabel).Tag)
+        Return If(CStr(CType(Member(objForm, "lblStatus"), ToolStripStatusLabel).Tag), String.Empty)
     End Function
 
     ''' <summary>Lets the form's timer and queued calls run until the condition holds.</summary>

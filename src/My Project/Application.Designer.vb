@@ -16,6 +16,18 @@ Namespace My
             Me.MainForm = Global.SyvoTor.frmMain
         End Sub
 
+
+        ''' <summary>
+        ''' Mono runs no timer under Application.Run(form) while that form stays hidden, as frmMain
+        ''' does with /noui; the loop runs without a main form here and ends when frmMain closes.
+        ''' </summary>
+        Protected Overrides Sub OnRun()
+            Me.OnCreateMainForm()
+            AddHandler Me.MainForm.FormClosed, Sub() Global.System.Windows.Forms.Application.ExitThread()
+            Me.MainForm.Visible = True
+            Global.System.Windows.Forms.Application.Run()
+        End Sub
+
     End Class
 
 End Namespace
