@@ -121,10 +121,13 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub ClosingKeepsTheWindowSize()
+    Public Sub ClosingAsksAboutChangesAndKeepsTheWindowSize()
         Dim objForm As Form = NewMainForm()
         objForm.Size = New Size(700, 431)
-        objForm.Close()
+        Editor(objForm).Text = "Wait 5 seconds"
+        Assert.Equal("Close SyvoTor", Answer("No", Sub() objForm.Close()))
+        Assert.False(objForm.IsDisposed)
+        Answer("Yes", Sub() objForm.Close())
         Assert.Equal(700, Setting("WindowWidth"))
         Assert.Equal(431, Setting("WindowHeight"))
         Assert.False(Setting("WindowIsMaximized"))
