@@ -124,7 +124,7 @@ Namespace ScintillaNET
         Private ReadOnly arrMargins As New Dictionary(Of Integer, Margin)
         Private ReadOnly pnlMargin As New Panel With {.Dock = DockStyle.Left, .Width = 0, .BackColor = SystemColors.Control}
         Private intStylingPosition As Integer
-        Private ReadOnly arrHiddenFormats As New List(Of Action)
+        Private ReadOnly arrHiddenFormats As New List(Of KeyValuePair(Of String, Action))
 
         Public Lexer As Lexer = Lexer.Container
         Public UseTabs As Boolean = True
@@ -239,7 +239,7 @@ Namespace ScintillaNET
 
         Public Sub SetStyling(length As Integer, style As Integer)
             Dim objColour = Styles(style).ForeColor
-            OnRange(intStylingPosition, length, Sub() SelectionColor = objColour)
+            OnRange(intStylingPosition, length, "colour", Sub() SelectionColor = objColour)
             intStylingPosition += length
         End Sub
 
@@ -255,10 +255,10 @@ Namespace ScintillaNET
             Dim objIndicator = Indicators(IndicatorCurrent)
             If objIndicator.Style = IndicatorStyle.Squiggle Then
                 Dim objFont = New Font(Font, If(booShown, FontStyle.Underline, FontStyle.Regular))
-                OnRange(position, length, Sub() SelectionFont = objFont)
+                OnRange(position, length, "font", Sub() SelectionFont = objFont)
             Else
                 Dim objBack = If(booShown, Blend(objIndicator.ForeColor, BackColor, objIndicator.Alpha), BackColor)
-                OnRange(position, length, Sub() SelectionBackColor = objBack)
+                OnRange(position, length, "back", Sub() SelectionBackColor = objBack)
             End If
         End Sub
 
@@ -267,15 +267,18 @@ Namespace ScintillaNET
         End Function
 
         ''' <summary>Applies a selection format to a range and gives the selection back as it was.</summary>
-        Private Sub OnRange(position As Integer, length As Integer, actFormat As Action)
+        Private Sub OnRange(position As Integer, length As Integer, strAttribute As String, actFormat As Action)
             position = Math.Max(0, Math.Min(position, TextLength))
             length = Math.Min(length, TextLength - position)
             ' A line end takes no format (Mono's box carries it on to the next line).
             If length > 0 AndAlso Text(position + length - 1) = ChrW(10) Then length -= 1
             If length <= 0 Then Exit Sub
-            ' A hidden RichTextBox drops formats; they are put on when it shows.
+            ' A hidden RichTextBox drops formats; they are put on when it shows. A later format of
+            ' the same range and attribute covers an earlier one, which is dropped.
             If Not Visible Then
-                arrHiddenFormats.Add(Sub() OnRange(position, length, actFormat))
+                Dim strKey As String = String.Format("{0} {1} {2}", position, length, strAttribute)
+                arrHiddenFormats.RemoveAll(Function(objFormat) objFormat.Key = strKey)
+                arrHiddenFormats.Add(New KeyValuePair(Of String, Action)(strKey, Sub() OnRange(position, length, strAttribute, actFormat)))
                 Exit Sub
             End If
             Dim intStart = SelectionStart, intLength = SelectedText.Length
@@ -311,8 +314,8 @@ Namespace ScintillaNET
             If Visible Then
                 Dim arrFormats = arrHiddenFormats.ToArray()
                 arrHiddenFormats.Clear()
-                For Each actFormat In arrFormats
-                    actFormat()
+                For Each objFormat In arrFormats
+                    objFormat.Value.Invoke()
                 Next
             End If
         End Sub
