@@ -34,6 +34,9 @@ Partial Public Class frmMain
     Private Const intLineHeight As Integer = 18
     Private Const intMinimumHeight As Integer = 89
 
+    ' Height the window was last snapped from by ResizeEnd
+    Private intSnappedFromHeight As Integer = 0
+
     ' Lock object for multithreading
     Private objLock As New Object
 
@@ -132,6 +135,7 @@ Partial Public Class frmMain
     ' Display window
     Private objDisplay As New frmDisplay
 
+    ' Program states, each with its own timer interval
     Public Enum enuProgramState
         Editing
         PrePlayParsing
@@ -139,6 +143,7 @@ Partial Public Class frmMain
         Playing
     End Enum
 
+    ' Actions asked for by the user, carried out on the next clock tick
     Public Enum enuUserAction
         None
         [New]
@@ -152,12 +157,14 @@ Partial Public Class frmMain
         Preview
     End Enum
 
+    ' Board types, lined up with strBoards
     Public Enum enuBoardType
         [Default]
         Mega
         Uno
     End Enum
 
+    ' Types of device that a Connect line connects
     Public Enum enuDeviceType
         Button
         LED
@@ -173,6 +180,7 @@ Partial Public Class frmMain
         UltrasonicDistanceSensor
     End Enum
 
+    ' Types of label: a Label is jumped to, a Subroutine is returned from
     Public Enum enuLabelType
         Label
         Subroutine
@@ -501,7 +509,12 @@ Partial Public Class frmMain
     Private Sub frmMain_ResizeEnd(sender As Object, e As EventArgs) Handles Me.ResizeEnd
         ' The height snaps down to a whole number of 18-pixel lines plus 17. For example, 400
         ' becomes 22 * 18 + 17 = 413, and the result is never below intMinimumHeight (89).
-        Me.Height = Me.Height \ intLineHeight * intLineHeight + 17
+        ' Under Mono ResizeEnd also follows the window manager's own resizes, so a height that it
+        ' pushed back to, the one just snapped from, is kept, or snapping and refusing would loop.
+        If Me.Height <> intSnappedFromHeight Then
+            intSnappedFromHeight = Me.Height
+            Me.Height = (Me.Height \ intLineHeight) * intLineHeight + 17
+        End If
         If Me.Height < intMinimumHeight Then Me.Height = intMinimumHeight
         UpdateStatusBar()
     End Sub

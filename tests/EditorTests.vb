@@ -121,6 +121,18 @@ Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub AResizeSnapsTheHeightToWholeLinesOnce()
+        Dim objForm As Form = NewMainForm()
+        objForm.Height = 400
+        Invoke(objForm, "OnResizeEnd", EventArgs.Empty)
+        Assert.Equal(413, objForm.Height)
+        ' The window manager pushes the height back, and Mono raises ResizeEnd again.
+        objForm.Height = 400
+        Invoke(objForm, "OnResizeEnd", EventArgs.Empty)
+        Assert.Equal(400, objForm.Height)
+    End Sub
+
+    <Fact>
     Public Sub ClosingAsksAboutChangesAndKeepsTheWindowSize()
         Dim objForm As Form = NewMainForm()
         objForm.Size = New Size(700, 431)
