@@ -5,6 +5,7 @@ Partial Public Class frmMain
 
     ' Words that may follow "key" in a Jump, in the spelling PlayCurrentLine compares with
     Private Shared ReadOnly strKeyNames As String() = {"Any", "No", "Apostrophe", "Asterisk", "Backslash", "Backspace", "Comma", "Delete", "Down", "End", "Enter", "Equals", "FullStop", "GraveAccent", "Hash", "Home", "Hyphen", "Insert", "Left", "LeftSquareBracket", "Minus", "PageDown", "PageUp", "Period", "Plus", "Pound", "Return", "Right", "RightSquareBracket", "Semicolon", "Slash", "Space", "Tab", "Up"}
+    ' Functions of Let, and the comparisons of Jump and Wait
     Private Shared ReadOnly strFunctionNames As String() = {"Absolute", "Arccosine", "Arcsine", "Arctangent", "Ceiling", "Cosine", "Floor", "Round", "Sine", "Tangent"}
     Private Shared ReadOnly strOperators As String() = {"<", "<=", "=", ">=", ">", "<>"}
 
@@ -23,6 +24,7 @@ Partial Public Class frmMain
         Public Style As Integer = 0
     End Class
 
+    ' Raised for a faulty line, with the message the status bar shows
     Private Class ParsingException
         Inherits Exception
 
@@ -45,6 +47,7 @@ Partial Public Class frmMain
     ''' declares them.
     ''' </summary>
     Private Sub ParseSequence()
+        ' Start from nothing: no commands, devices, labels, variables or board
         arrCommands.Clear()
         arrDevices.Clear()
         arrLabelsName.Clear()
@@ -52,6 +55,7 @@ Partial Public Class frmMain
         arrLabelsLine.Clear()
         arrVariablesName.Clear()
         intBoard = enuBoardType.Default
+        ' Clear the red squiggles of the last parse
         With sciSequence
             .IndicatorCurrent = 8
             .IndicatorClearRange(0, .TextLength)
@@ -59,6 +63,7 @@ Partial Public Class frmMain
         booParsingError = False
         booParsingErrorHighlighted = False
 
+        ' Split every line into tokens once, keeping its text and its position in the editor
         Dim intLineCount As Integer = sciSequence.Lines.Count
         Dim arrLineTokens As New List(Of List(Of SequenceToken))
         Dim arrLineTexts As New List(Of String)
@@ -71,12 +76,14 @@ Partial Public Class frmMain
             arrLineTokens.Add(TokenizeLine(arrLineTexts(intLine), objLine.Position))
         Next
 
+        ' Declarations are parsed in the first pass, every other line in the second
         For Each booDeclarations As Boolean In {True, False}
             For intLine As Integer = 0 To intLineCount - 1
                 arrParseTokens = arrLineTokens(intLine).FindAll(Function(objToken) Not objToken.IsComment)
                 If arrParseTokens.Count = 0 Then Continue For
                 Dim booIsDeclaration As Boolean = arrParseTokens(0).IsWord AndAlso ({"connect", "label", "subroutine"}.Contains(arrParseTokens(0).Text.ToLower) OrElse (arrParseTokens(0).Text.ToLower = "use" AndAlso arrParseTokens.Count > 1 AndAlso arrParseTokens(1).Text.ToLower = "board"))
                 If booIsDeclaration <> booDeclarations Then Continue For
+                ' Each line starts at its first token
                 intParseToken = 0
                 strParseLine = arrLineTexts(intLine)
                 intParseLinePosition = arrLinePositions(intLine)
@@ -89,6 +96,7 @@ Partial Public Class frmMain
             Next
         Next
 
+        ' Colour every line, then report its error, if it has one
         For intLine As Integer = 0 To intLineCount - 1
             With sciSequence
                 .StartStyling(arrLinePositions(intLine))
@@ -108,6 +116,7 @@ Partial Public Class frmMain
         Next
     End Sub
 
+    ' Splits a line into words, numbers, quoted text, symbols and a trailing comment
     Private Function TokenizeLine(strLine As String, intLinePosition As Integer) As List(Of SequenceToken)
         Dim arrTokens As New List(Of SequenceToken)
         Dim intIndex As Integer = 0
@@ -116,19 +125,23 @@ Partial Public Class frmMain
             Dim chrNext As Char = If(intIndex + 1 < strLine.Length, strLine(intIndex + 1), ControlChars.NullChar)
             Dim intStart As Integer = intIndex
             Dim objToken As New SequenceToken With {.Position = intLinePosition + intIndex}
+            ' Spaces only separate tokens
             If Char.IsWhiteSpace(chrNow) Then
                 intIndex += 1
                 Continue Do
+            ' A comment runs to the end of the line
             ElseIf chrNow = "-"c And chrNext = "-"c Then
                 objToken.IsComment = True
                 objToken.Style = 2
                 intIndex = strLine.Length
+            ' A word, a name or a #RRGGBB colour
             ElseIf Char.IsLetter(chrNow) Or (chrNow = "#"c And Char.IsLetterOrDigit(chrNext)) Then
                 objToken.IsWord = True
                 intIndex += 1
                 Do While intIndex < strLine.Length AndAlso (Char.IsLetterOrDigit(strLine(intIndex)) Or strLine(intIndex) = "_"c)
                     intIndex += 1
                 Loop
+            ' A number, possibly negative or starting with a full stop
             ElseIf Char.IsDigit(chrNow) Or ((chrNow = "-"c Or chrNow = "."c) And Char.IsDigit(chrNext)) Then
                 objToken.IsNumber = True
                 intIndex += 1
@@ -140,15 +153,19 @@ Partial Public Class frmMain
                 End If
                 ' A percent sign straight after a number is allowed and ignored.
                 If intIndex < strLine.Length AndAlso strLine(intIndex) = "%"c Then intIndex += 1
+            ' Quoted text runs to the closing quote, or to the end of the line without one
             ElseIf chrNow = ChrW(34) Then
                 objToken.IsText = True
                 intIndex = strLine.IndexOf(ChrW(34), intIndex + 1) + 1
                 If intIndex = 0 Then intIndex = strLine.Length
+            ' Two-character comparisons
             ElseIf (chrNow = "<"c And (chrNext = "="c Or chrNext = ">"c)) Or (chrNow = ">"c And chrNext = "="c) Then
                 intIndex += 2
+            ' Any other single character is a symbol
             Else
                 intIndex += 1
             End If
+            ' The token's text, without a trailing percent sign
             objToken.Length = intIndex - intStart
             objToken.Text = strLine.Substring(intStart, objToken.Length)
             If objToken.IsNumber And objToken.Text.EndsWith("%") Then objToken.Text = objToken.Text.TrimEnd("%"c)
@@ -159,22 +176,26 @@ Partial Public Class frmMain
 
 #Region "Parsing helpers"
 
+    ' The token about to be read, or Nothing at the end of the line
     Private Function NextToken() As SequenceToken
         If intParseToken < arrParseTokens.Count Then Return arrParseTokens(intParseToken)
         Return Nothing
     End Function
 
+    ' Whether the next token is one of the words, in any case
     Private Function IsNextWord(ParamArray arrWords As String()) As Boolean
         Dim objToken As SequenceToken = NextToken()
         If objToken Is Nothing OrElse Not objToken.IsWord Then Return False
         Return arrWords.Any(Function(strWord) String.Equals(objToken.Text, strWord, StringComparison.OrdinalIgnoreCase))
     End Function
 
+    ' Whether the next token is the symbol
     Private Function IsNextSymbol(strSymbol As String) As Boolean
         Dim objToken As SequenceToken = NextToken()
         Return objToken IsNot Nothing AndAlso Not objToken.IsWord AndAlso objToken.Text = strSymbol
     End Function
 
+    ' The end of an error message: what was found instead
     Private Function Found() As String
         If NextToken() Is Nothing Then Return " at the end of the line"
         Return String.Format(" but found '{0}'", NextToken().Text)
@@ -192,17 +213,20 @@ Partial Public Class frmMain
         Throw New ParsingException(String.Format("Expected '{0}'{1}", String.Join("' or '", arrWords), Found()))
     End Function
 
+    ' Takes one of the words when it is next, and tells whether it did
     Private Function TakeOptionalKeyword(ParamArray arrWords As String()) As Boolean
         If Not IsNextWord(arrWords) Then Return False
         TakeKeyword(arrWords)
         Return True
     End Function
 
+    ' Takes the symbol or throws
     Private Sub TakeSymbol(strSymbol As String)
         If Not IsNextSymbol(strSymbol) Then Throw New ParsingException(String.Format("Expected '{0}'{1}", strSymbol, Found()))
         intParseToken += 1
     End Sub
 
+    ' Takes a name: a word that starts with a letter, coloured in the style given
     Private Function TakeName(strExpected As String, intStyle As Integer) As String
         Dim objToken As SequenceToken = NextToken()
         If objToken Is Nothing OrElse Not objToken.IsWord OrElse Not Char.IsLetter(objToken.Text(0)) Then Throw New ParsingException(String.Format("Expected {0}{1}", strExpected, Found()))
@@ -211,6 +235,7 @@ Partial Public Class frmMain
         Return objToken.Text
     End Function
 
+    ' Takes a literal number within the bounds, coloured as a number
     Private Function TakeNumber(strExpected As String, decLowest As Decimal, decHighest As Decimal) As Decimal
         Dim objToken As SequenceToken = NextToken()
         If objToken Is Nothing OrElse Not objToken.IsNumber OrElse objToken.Value < decLowest OrElse objToken.Value > decHighest Then Throw New ParsingException(String.Format("Expected {0}{1}", strExpected, Found()))
@@ -219,6 +244,7 @@ Partial Public Class frmMain
         Return objToken.Value
     End Function
 
+    ' Takes a pin number from 0 to the highest pin
     Private Function TakePin(intHighest As Integer) As Integer
         Return CInt(TakeNumber(String.Format("a pin from 0 to {0}", intHighest), 0, intHighest))
     End Function
@@ -243,21 +269,25 @@ Partial Public Class frmMain
         End If
     End Sub
 
+    ' Takes a time followed by 'seconds'
     Private Sub TakeSeconds(strKey As String)
         TakeValue(strKey)
-        TakeKeyword("seconds", "second")
+        TakeKeyword("seconds")
     End Sub
 
+    ' Takes a point as x, y into the prefix's X and Y keys
     Private Sub TakePoint(strPrefix As String)
         TakeValue(strPrefix & "X")
         TakeSymbol(",")
         TakeValue(strPrefix & "Y")
     End Sub
 
+    ' Takes an optional direction
     Private Sub TakeDirection()
         If IsNextWord("clockwise", "counterclockwise") Then objParseCommand.Parameters("Direction") = TakeKeyword("Clockwise", "Counterclockwise")
     End Sub
 
+    ' Takes a colour name into the key, as ParseColourName gives it
     Private Sub TakeColour(strKey As String)
         Dim objToken As SequenceToken = NextToken()
         If objToken Is Nothing OrElse Not objToken.IsWord OrElse ParseColourName(objToken.Text) = String.Empty Then Throw New ParsingException(String.Format("Expected a colour{0}", Found()))
@@ -269,6 +299,7 @@ Partial Public Class frmMain
     Private Sub TakeAction(objDevice As Device, ParamArray arrActions As String())
         Dim objToken As SequenceToken = NextToken()
         If objToken IsNot Nothing AndAlso objToken.IsWord Then
+            ' The device's own actions are matched as well as the ones given
             For Each strAction As String In arrActions.Concat(objDevice.Actions)
                 If String.Equals(objToken.Text, strAction, StringComparison.OrdinalIgnoreCase) Then
                     objParseCommand.Parameters("Action") = strAction
@@ -276,6 +307,7 @@ Partial Public Class frmMain
                     Exit Sub
                 End If
             Next
+            ' A colour is allowed where no actions are given
             If arrActions.Length = 0 And ParseColourName(objToken.Text) <> String.Empty Then
                 TakeColour("Action")
                 Exit Sub
@@ -284,6 +316,7 @@ Partial Public Class frmMain
         Throw New ParsingException(String.Format("Expected {0} or an action of '{1}'{2}", If(arrActions.Length = 0, "a colour", String.Join(", ", arrActions)), objDevice.Name, Found()))
     End Sub
 
+    ' The connected device of that name, in any case, or Nothing
     Private Function FindDevice(strName As String) As Device
         Return arrDevices.Find(Function(objDevice) String.Equals(objDevice.Name, strName, StringComparison.OrdinalIgnoreCase))
     End Function
@@ -301,6 +334,7 @@ Partial Public Class frmMain
         Return objDevice
     End Function
 
+    ' Takes a comparison into the Operator key
     Private Sub TakeOperator()
         Dim objToken As SequenceToken = NextToken()
         If objToken Is Nothing OrElse Not strOperators.Contains(objToken.Text) Then Throw New ParsingException(String.Format("Expected one of {0}{1}", String.Join(" ", strOperators), Found()))
@@ -313,6 +347,7 @@ Partial Public Class frmMain
     ''' device compared with a value or in an action.
     ''' </summary>
     Private Sub TakeCondition(booJump As Boolean)
+        ' A key, in the spelling PlayCurrentLine compares with, or one letter or digit
         If booJump AndAlso TakeOptionalKeyword("key") Then
             Dim objToken As SequenceToken = NextToken()
             Dim strKey As String = If(objToken Is Nothing, String.Empty, objToken.Text)
@@ -327,6 +362,7 @@ Partial Public Class frmMain
             intParseToken += 1
             Exit Sub
         End If
+        ' A word that is no device and is not followed by 'is' is a variable
         Dim objNameToken As SequenceToken = NextToken()
         If booJump AndAlso objNameToken IsNot Nothing AndAlso objNameToken.IsWord AndAlso FindDevice(objNameToken.Text) Is Nothing AndAlso Not (intParseToken + 1 < arrParseTokens.Count AndAlso arrParseTokens(intParseToken + 1).Text.ToLower = "is") Then
             objParseCommand.Parameters("VariableNameA") = TakeName("a variable", 5)
@@ -334,6 +370,7 @@ Partial Public Class frmMain
             TakeValue("Number", "VariableNameB")
             Exit Sub
         End If
+        ' Otherwise a device: a button or switch in an action, or a reading compared with a value
         Dim objDevice As Device = TakeDevice(enuDeviceType.Button, enuDeviceType.Switch, enuDeviceType.Potentiometer, enuDeviceType.MeccanoidServoMotor, enuDeviceType.UltrasonicDistanceSensor)
         objParseCommand.DeviceA = objDevice
         If objDevice.Type = enuDeviceType.Button Or objDevice.Type = enuDeviceType.Switch Then
@@ -348,10 +385,12 @@ Partial Public Class frmMain
     ''' <summary>An operand of Let: a number, a variable, or a device's reading (suffix A or B).</summary>
     Private Sub TakeOperand(strSuffix As String)
         Dim objToken As SequenceToken = NextToken()
+        ' A device's reading
         If objToken IsNot Nothing AndAlso objToken.IsWord AndAlso FindDevice(objToken.Text) IsNot Nothing Then
             Dim objDevice As Device = TakeDevice(enuDeviceType.Potentiometer, enuDeviceType.MeccanoidServoMotor, enuDeviceType.UltrasonicDistanceSensor)
             objParseCommand.Parameters("Property" & strSuffix) = "Reading"
             If strSuffix = "A" Then objParseCommand.DeviceA = objDevice Else objParseCommand.DeviceB = objDevice
+        ' Otherwise a number or a variable
         Else
             TakeValue("Number" & strSuffix, "VariableName" & strSuffix)
         End If
@@ -361,12 +400,15 @@ Partial Public Class frmMain
 
     ''' <summary>Parses the line's tokens into arrCommands or the declarations; throws ParsingException.</summary>
     Private Sub ParseLine(intLine As Integer)
+        ' The command words in the spelling PlayCurrentLine compares with
         Dim strCommands As String() = {"Use", "Label", "Subroutine", "Connect", "Run", "Accelerate", "Decelerate", "Stop", "Activate", "Deactivate", "Light", "Fade", "Move", "Disable", "Jump", "Return", "Let", "Wait", "Clear", "Draw", "Write"}
         If Not IsNextWord(strCommands) Then Throw New ParsingException(String.Format("Unknown command '{0}'", NextToken().Text))
+        ' The line is stored as its command; declarations remove it again
         objParseCommand = New Command With {.Name = TakeKeyword(strCommands)}
         arrCommands(intLine) = objParseCommand
         With objParseCommand.Parameters
             Select Case objParseCommand.Name
+                ' A label or subroutine is declared once, at its line
                 Case "Label", "Subroutine"
                     arrCommands.Remove(intLine)
                     Dim strLabel As String = TakeName("a label name", 5)
@@ -374,8 +416,10 @@ Partial Public Class frmMain
                     arrLabelsName(strLabel) = strLabel
                     arrLabelsType(strLabel) = If(objParseCommand.Name = "Label", enuLabelType.Label, enuLabelType.Subroutine)
                     arrLabelsLine(strLabel) = intLine
+                ' A device is added to arrDevices
                 Case "Connect"
                     objParseCommand.DeviceA = ParseConnect()
+                ' Motors, with a direction, a speed and for a ramp its time
                 Case "Run", "Accelerate", "Decelerate"
                     objParseCommand.DeviceA = TakeDevice(enuDeviceType.Motor)
                     .Item("Direction") = "Clockwise"
@@ -387,6 +431,7 @@ Partial Public Class frmMain
                         TakeValue("Speed", , 0, 100)
                         If TakeOptionalKeyword("in") Then TakeSeconds("Time")
                     End If
+                ' Stop alone or Stop and reset, else Stop a device
                 Case "Stop"
                     If NextToken() Is Nothing Or IsNextWord("and") Then
                         objParseCommand.DeviceA = New Device
@@ -396,8 +441,10 @@ Partial Public Class frmMain
                         objParseCommand.DeviceA = TakeDevice()
                         If TakeOptionalKeyword("in") Then TakeSeconds("Time")
                     End If
+                ' Outputs that switch on and off
                 Case "Activate", "Deactivate"
                     objParseCommand.DeviceA = TakeDevice(enuDeviceType.Relay, enuDeviceType.Solenoid, enuDeviceType.LED)
+                ' LEDs, with a colour or action, a brightness and for Fade its time
                 Case "Light", "Fade"
                     objParseCommand.DeviceA = TakeDevice(enuDeviceType.LED, enuDeviceType.MeccanoidLED, enuDeviceType.MeccanoidServoLED)
                     If objParseCommand.Name = "Fade" Then
@@ -407,22 +454,23 @@ Partial Public Class frmMain
                     End If
                     If TakeOptionalKeyword("at") Then TakeValue("Brightness", , 0, 100)
                     If objParseCommand.Name = "Fade" AndAlso TakeOptionalKeyword("in") Then TakeSeconds("Time")
+                ' A servo moves to or by degrees or to its centre, a stepper by steps
                 Case "Move"
                     objParseCommand.DeviceA = TakeDevice(enuDeviceType.MeccanoidServoMotor, enuDeviceType.StepperMotor)
                     .Item("Direction") = "Clockwise"
                     If objParseCommand.DeviceA.Type = enuDeviceType.MeccanoidServoMotor Then
                         .Item("Variant") = TakeKeyword("To", "By")
-                        If .Item("Variant") = "To" AndAlso TakeOptionalKeyword("centre", "center") Then
+                        If .Item("Variant") = "To" AndAlso TakeOptionalKeyword("centre") Then
                             .Item("ToCentre") = True
                         Else
                             TakeValue("Number", "VariableName")
-                            TakeKeyword("degrees", "degree")
+                            TakeKeyword("degrees")
                             TakeDirection()
                         End If
                         If TakeOptionalKeyword("in") Then TakeSeconds("Time")
                     Else
                         TakeValue("Number", "VariableName")
-                        TakeKeyword("steps", "step")
+                        TakeKeyword("steps")
                         TakeDirection()
                         If TakeOptionalKeyword("in") Then
                             TakeSeconds("Time")
@@ -433,8 +481,10 @@ Partial Public Class frmMain
                             TakeKeyword("second")
                         End If
                     End If
+                ' Servos and steppers let go
                 Case "Disable"
                     objParseCommand.DeviceA = TakeDevice(enuDeviceType.MeccanoidServoMotor, enuDeviceType.StepperMotor)
+                ' Jump to a declared label, with an optional condition
                 Case "Jump"
                     TakeKeyword("to")
                     Dim strLabel As String = TakeName("a label", 5)
@@ -445,7 +495,9 @@ Partial Public Class frmMain
                         .Item("Variant") = TakeKeyword("If", "Until")
                         TakeCondition(True)
                     End If
+                ' Return takes no parameters
                 Case "Return"
+                ' A variable gets an operand, an operation on two, or a function of one
                 Case "Let"
                     .Item("Name") = TakeName("a variable", 5)
                     If FindDevice(CStr(.Item("Name"))) IsNot Nothing Then Throw New ParsingException(String.Format("Expected a variable, but '{0}' is a device", .Item("Name")))
@@ -479,6 +531,7 @@ Partial Public Class frmMain
                             TakeOperand("B")
                         End If
                     End If
+                ' Wait for a keypress, for a device, or for a time
                 Case "Wait"
                     If TakeOptionalKeyword("for") Then
                         TakeKeyword("keypress")
@@ -498,6 +551,7 @@ Partial Public Class frmMain
                         TakeSeconds("Time")
                         .Item("Variant") = "Time"
                     End If
+                ' The board, or the display's stroke, fill and font
                 Case "Use"
                     If TakeOptionalKeyword("board") Then
                         arrCommands.Remove(intLine)
@@ -506,15 +560,15 @@ Partial Public Class frmMain
                         If TakeOptionalKeyword("thickness") Then
                             TakeValue("StrokeThickness")
                         Else
-                            TakeKeyword("colour", "color")
+                            TakeKeyword("colour")
                             TakeColour("StrokeColour")
                         End If
                     ElseIf TakeOptionalKeyword("fill") Then
-                        TakeKeyword("colour", "color")
+                        TakeKeyword("colour")
                         TakeColour("FillColour")
                     Else
                         TakeKeyword("font", "board", "stroke", "fill")
-                        If TakeOptionalKeyword("colour", "color") Then
+                        If TakeOptionalKeyword("colour") Then
                             TakeColour("FontColour")
                         ElseIf TakeOptionalKeyword("size") Then
                             Dim decSize As Decimal = TakeNumber("a whole font size", 1, 1000)
@@ -530,6 +584,7 @@ Partial Public Class frmMain
                             Throw New ParsingException("Expected 'colour', 'size' or a font's name at the end of the line")
                         End If
                     End If
+                ' Clear the whole display, or the object at a point
                 Case "Clear"
                     If TakeOptionalKeyword("display") Then
                         .Item("Variant") = "Display"
@@ -540,6 +595,7 @@ Partial Public Class frmMain
                         TakeKeyword("at")
                         TakePoint("Point1")
                     End If
+                ' A line between two points, or a circle or rectangle at a point
                 Case "Draw"
                     .Item("Type") = TakeKeyword("Circle", "Line", "Rectangle")
                     If .Item("Type") = "Line" Then
@@ -561,8 +617,9 @@ Partial Public Class frmMain
                             TakeKeyword("height")
                             TakeValue("Height")
                         End If
-                        If TakeOptionalKeyword("centred", "centered") Then .Item("Centred") = True
+                        If TakeOptionalKeyword("centred") Then .Item("Centred") = True
                     End If
+                ' Text and variables written at a point
                 Case "Write"
                     Dim lstElements As New List(Of String)
                     Do While NextToken() IsNot Nothing AndAlso Not IsNextWord("at")
@@ -579,9 +636,10 @@ Partial Public Class frmMain
                     .Item("Elements") = lstElements
                     TakeKeyword("at")
                     TakePoint("Point1")
-                    If TakeOptionalKeyword("centred", "centered") Then .Item("Centred") = True
+                    If TakeOptionalKeyword("centred") Then .Item("Centred") = True
             End Select
         End With
+        ' Anything left over is an error
         If NextToken() IsNot Nothing Then Throw New ParsingException(String.Format("Unexpected '{0}'", NextToken().Text))
     End Sub
 
@@ -589,6 +647,7 @@ Partial Public Class frmMain
     Private Function ParseConnect() As Device
         Dim objDevice As New Device
         With objDevice
+            ' The device's type, from one, two or three words
             If TakeOptionalKeyword("Meccanoid") Then
                 If TakeOptionalKeyword("servo") Then
                     .Type = If(TakeKeyword("motor", "LED") = "motor", enuDeviceType.MeccanoidServoMotor, enuDeviceType.MeccanoidServoLED)
@@ -614,13 +673,16 @@ Partial Public Class frmMain
                     Case "potentiometer" : .Type = enuDeviceType.Potentiometer
                 End Select
             End If
+            ' Its name, unused by any other device
             .Name = TakeName("the device's name", 4)
             If FindDevice(.Name) IsNot Nothing Then Throw New ParsingException(String.Format("The device '{0}' is connected twice", .Name))
             TakeKeyword("to")
+            ' Its pins, and the actions of buttons, switches and two-pin LEDs
             Select Case .Type
+                ' Buttons and switches on any pin, potentiometers on an analogue pin
                 Case enuDeviceType.Button, enuDeviceType.Switch, enuDeviceType.Potentiometer
-                    If .Type = enuDeviceType.Potentiometer OrElse IsNextWord("analogue", "analog") Then
-                        TakeKeyword("analogue", "analog")
+                    If .Type = enuDeviceType.Potentiometer OrElse IsNextWord("analogue") Then
+                        TakeKeyword("analogue")
                         TakeKeyword("pin")
                         .AnaloguePin = TakePin(15)
                     Else
@@ -632,6 +694,7 @@ Partial Public Class frmMain
                         TakeKeyword("and")
                         .Actions.Add(TakeName("an action", 0))
                     End If
+                ' LEDs and motors on one pin, or on three; an LED on two pins has an action for each
                 Case enuDeviceType.LED, enuDeviceType.Motor
                     If TakeOptionalKeyword("pins") Then
                         .DigitalPin1 = TakePin(69)
@@ -652,6 +715,7 @@ Partial Public Class frmMain
                         TakeKeyword("pin", "pins")
                         .DigitalPin1 = TakePin(69)
                     End If
+                ' Steppers on four pins
                 Case enuDeviceType.StepperMotor
                     TakeKeyword("pins")
                     .DigitalPin1 = TakePin(69)
@@ -661,6 +725,7 @@ Partial Public Class frmMain
                     .DigitalPin3 = TakePin(69)
                     TakeKeyword("and")
                     .DigitalPin4 = TakePin(69)
+                ' Other devices on one pin, a Meccanoid servo motor or LED at a chain position
                 Case Else
                     TakeKeyword("pin")
                     .DigitalPin1 = TakePin(69)
@@ -670,6 +735,7 @@ Partial Public Class frmMain
                         .ChainPosition = CInt(TakeNumber("a chain position from 1 to 4", 1, 4))
                     End If
             End Select
+            ' Outputs may be wired as a current sink
             If .Type = enuDeviceType.LED Or .Type = enuDeviceType.Relay Or .Type = enuDeviceType.Solenoid Then
                 If TakeOptionalKeyword("current") Then
                     TakeKeyword("sink")
@@ -677,6 +743,7 @@ Partial Public Class frmMain
                 End If
             End If
         End With
+        ' The device is added for the lines after it
         arrDevices.Add(objDevice)
         Return objDevice
     End Function

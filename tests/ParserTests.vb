@@ -147,7 +147,7 @@ Public Class ParserTests
             New String() {"Connect motor fan to pin 9" & vbLf & "Connect relay fan to pin 8", "Error on line 2: The device 'fan' is connected twice"},
             New String() {"Connect motor fan to pin 99", "Error on line 1: Expected a pin from 0 to 69"},
             New String() {"Connect motor fan to pin 9" & vbLf & "Run fan at 150%", "Error on line 2: Expected a number from 0 to 100"},
-            New String() {"Wait 2 minutes", "Error on line 1: Expected 'seconds' or 'second' but found 'minutes'"}}
+            New String() {"Wait 2 minutes", "Error on line 1: Expected 'seconds' but found 'minutes'"}}
         For Each arrCase In arrCases
             Parse(arrCase(0).Split(ChrW(10)))
             Assert.True(CBool(Member(objForm, "booParsingError")), arrCase(0))

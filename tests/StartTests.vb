@@ -37,8 +37,9 @@ Public Class StartTests
 
     <Fact>
     Public Sub AutocloseClosesOnAnError()
-        Dim strPath As String = SequenceFile("Frobnicate")
+        Dim strPath As String = SequenceFile("Connect LED lamp to pin 13", "Activate lamp", "Frobnicate")
         Assert.Equal(0, RunProgram(String.Format("""{0}"" /autoplay /autoclose", strPath)))
+        Assert.DoesNotContain("DW 13 1", BoardCommands())
     End Sub
 
     <Fact>

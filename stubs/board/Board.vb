@@ -17,7 +17,7 @@ Module Board
     Private ReadOnly arrLevels As New SortedDictionary(Of Integer, Integer)
     Private ReadOnly arrPWM As New SortedDictionary(Of Integer, String)
     Private ReadOnly arrChains As New SortedSet(Of Integer)
-    Private ReadOnly arrLEDs As New SortedDictionary(Of Integer, String)
+    Private ReadOnly arrLEDs As New SortedDictionary(Of String, String)
     Private ReadOnly arrServos As New SortedDictionary(Of String, String)
     Private ReadOnly arrSteppers As New SortedDictionary(Of String, String)
 
@@ -57,7 +57,7 @@ Module Board
                 arrLevels.Remove(arrNumbers(0))
             Case "DR"
                 Dim strLevel As String = Input("D" & arrNumbers(0))
-                If strLevel IsNot Nothing Then Return strLevel
+                If strLevel IsNot Nothing Then Return If(strLevel.ToLower = "high", "High", "Low")
                 Return If(arrLevels.ContainsKey(arrNumbers(0)) AndAlso arrLevels(arrNumbers(0)) = 1, "High", "Low")
             Case "AR"
                 Return If(Input("A" & arrNumbers(0)), "0")
@@ -68,26 +68,28 @@ Module Board
                 arrChains.Add(arrNumbers(0))
                 Return "Found"
             Case "MNSLC"
-                If arrChains.Contains(arrNumbers(0)) Then arrLEDs(arrNumbers(0)) = String.Format("rgb {0},{1},{2} shift {3}", arrNumbers(1), arrNumbers(2), arrNumbers(3), arrNumbers(4))
+                If arrChains.Contains(arrNumbers(0)) Then arrLEDs(CStr(arrNumbers(0))) = String.Format("rgb {0},{1},{2} shift {3}", arrNumbers(1), arrNumbers(2), arrNumbers(3), arrNumbers(4))
             Case "MNSSLC"
-                If arrChains.Contains(arrNumbers(0)) Then arrLEDs(arrNumbers(0) * 10 + arrNumbers(1)) = String.Format("colour {0}", arrNumbers(2))
+                If arrChains.Contains(arrNumbers(0)) Then arrLEDs(arrNumbers(0) & "." & arrNumbers(1)) = String.Format("colour {0}", arrNumbers(2))
             Case "MNSSMP"
                 If arrChains.Contains(arrNumbers(0)) Then arrServos(arrNumbers(0) & "." & arrNumbers(1)) = CStr(Math.Max(24, Math.Min(232, arrNumbers(2))))
             Case "MNGSMP"
                 Dim strKey As String = arrNumbers(0) & "." & arrNumbers(1)
-                ' A servo reads where it was sent, its centre (128) before that.
-                Return If(arrServos.ContainsKey(strKey) AndAlso arrServos(strKey) <> "limp", arrServos(strKey), "128")
+                ' A servo reads where it was sent, limp or not, its centre (128) before that.
+                Return If(arrServos.ContainsKey(strKey), arrServos(strKey).Split(" "c)(0), "128")
             Case "MNDSM"
-                If arrChains.Contains(arrNumbers(0)) Then arrServos(arrNumbers(0) & "." & arrNumbers(1)) = "limp"
+                Dim strKey As String = arrNumbers(0) & "." & arrNumbers(1)
+                If arrChains.Contains(arrNumbers(0)) Then arrServos(strKey) = If(arrServos.ContainsKey(strKey), arrServos(strKey).Split(" "c)(0), "128") & " limp"
             Case "SMS"
                 Dim strKey As String = String.Join(",", arrNumbers.Take(4))
-                Dim intPosition As Integer = If(arrSteppers.ContainsKey(strKey) AndAlso IsNumeric(arrSteppers(strKey)), CInt(arrSteppers(strKey)), 0)
+                ' A released stepper counts on from where it was.
+                Dim intPosition As Integer = If(arrSteppers.ContainsKey(strKey), CInt(arrSteppers(strKey).Split(" "c)(0)), 0)
                 Threading.Thread.Sleep(Math.Abs(arrNumbers(4)) * arrNumbers(5))
                 arrSteppers(strKey) = CStr(intPosition + arrNumbers(4))
                 Return "Done"
             Case "SMD"
                 Dim strKey As String = String.Join(",", arrNumbers.Take(4))
-                arrSteppers(strKey) = If(arrSteppers.ContainsKey(strKey), arrSteppers(strKey), "0") & " released"
+                arrSteppers(strKey) = If(arrSteppers.ContainsKey(strKey), arrSteppers(strKey).Split(" "c)(0), "0") & " released"
             Case Else
                 Return "Unknown command"
         End Select
