@@ -86,6 +86,11 @@ Public Class frmDisplay
         End If
     End Sub
 
+    Private Sub frmDisplay_GotFocus(sender As Object, e As EventArgs) Handles Me.GotFocus
+        ' Focus goes back to frmMain whenever this window takes it, so keys always reach frmMain.
+        frmMain.Focus()
+    End Sub
+
     Private Sub frmDisplay_DoubleClick(sender As Object, e As MouseEventArgs) Handles Me.DoubleClick
         MaximizeRestore()
     End Sub

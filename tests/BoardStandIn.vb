@@ -11,7 +11,7 @@ Friend Module BoardStandIn
     Public ReadOnly LogPath As String = Path.Combine(Folder, "board.log")
     Private strAttached As String = String.Empty
 
-    Private Sub RunAndWait(strFile As String, strArguments As String)
+    Public Sub RunAndWait(strFile As String, strArguments As String)
         Using objProcess As Process = Process.Start(New ProcessStartInfo(strFile, strArguments) With {.UseShellExecute = False})
             objProcess.WaitForExit()
         End Using

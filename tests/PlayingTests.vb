@@ -95,16 +95,6 @@ Public Class PlayingTests
     End Sub
 
     <Fact>
-    Public Sub AKeyEndsWaitForKeypressAndJumpTakesIt()
-        Dim objForm As Form = Prepare({"Wait for keypress", "Jump to pressed if key a", "Let k = 0", "Stop", "Label pressed", "Let k = 1"})
-        PressKey(Editor(objForm), Keys.F1)
-        Pump(Function() Status(objForm) = "Playing line 1 (waiting for keypress)")
-        PressKey(objForm, Keys.A)
-        Pump(Function() State(objForm) = frmMain.enuProgramState.Editing)
-        Assert.Equal(1D, Variables(objForm)("k"))
-    End Sub
-
-    <Fact>
     Public Sub TheDisplayWindowDrawsWhatItIsTold()
         Dim objForm As Form = Play(
             "Use stroke colour red",
@@ -128,16 +118,16 @@ Public Class PlayingTests
     End Sub
 
     <Fact>
-    Public Sub EscStopsAndASecondEscClearsVariablesAndDisplay()
+    Public Sub StopAndThenEscClearVariablesAndDisplay()
         Dim objForm As Form = Prepare({"Let x = 1", "Draw circle at 0, 0 with radius 5", "Wait 30 seconds"})
         PressKey(Editor(objForm), Keys.F1)
         Pump(Function() Status(objForm).StartsWith("Playing line 3 (continuing in"))
-        PressKey(objForm, Keys.Escape)
+        CType(Member(objForm, "btnStop"), ToolStripButton).PerformClick()
         Pump(Function() State(objForm) = frmMain.enuProgramState.Editing)
         Dim objDisplay As frmDisplay = CType(Member(objForm, "objDisplay"), frmDisplay)
         Assert.Equal(1D, Variables(objForm)("x"))
         Assert.Single(objDisplay.DisplayObjects)
-        PressKey(objForm, Keys.Escape)
+        PressKey(Editor(objForm), Keys.Escape)
         Pump(Function() Variables(objForm).Count = 0)
         Assert.Empty(objDisplay.DisplayObjects)
     End Sub

@@ -29,6 +29,30 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub KeysTypedWhilePlayingEndAWaitAreJumpedOnAndStop()
+        Dim strPath As String = SequenceFile("Connect LED lamp to pin 13", "Draw circle at 0, 0 with radius 5", "Wait for keypress", "Jump to pressed if key a", "Stop", "Label pressed", "Activate lamp", "Wait 30 seconds")
+        Using objProgram As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" /autoplay", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoTor.exe"), strPath)) With {.UseShellExecute = False})
+            Try
+                ' The keys go to whichever window and control hold the focus once the display window shows.
+                RunAndWait("timeout", "20 xdotool search --sync --onlyvisible --name ^Display$")
+                Threading.Thread.Sleep(500)
+                RunAndWait("xdotool", "key a")
+                Pump(Function() BoardCommands().Contains("DW 13 1"))
+                ' Esc stops the wait that follows, and a second Esc resets the devices.
+                RunAndWait("xdotool", "key Escape")
+                Threading.Thread.Sleep(500)
+                RunAndWait("xdotool", "key Escape")
+                Pump(Function() BoardCommands().Contains("DW 13 0"))
+                ' Nothing was typed into the editor, so closing asks nothing.
+                RunAndWait("xdotool", "search --name ""^started - SyvoTor$"" windowactivate --sync key alt+F4")
+                Assert.True(objProgram.WaitForExit(10000), "Closing asked about unsaved changes")
+            Finally
+                If Not objProgram.HasExited Then objProgram.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AutoplayAutocloseAndNouiPlayTheFileAndClose()
         Dim strPath As String = SequenceFile("Connect LED lamp to pin 13", "Activate lamp")
         Assert.Equal(0, RunProgram(String.Format("""{0}"" /autoplay /autoclose /noui", strPath)))

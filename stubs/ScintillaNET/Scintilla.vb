@@ -136,6 +136,8 @@ Namespace ScintillaNET
             DetectUrls = False
             HideSelection = False
             AcceptsTab = True
+            ' A colour of its own keeps the background white while disabled, as Scintilla's is.
+            BackColor = SystemColors.Window
             AddHandler pnlMargin.Paint, AddressOf pnlMargin_Paint
         End Sub
 
@@ -257,14 +259,29 @@ Namespace ScintillaNET
                 Dim objFont = New Font(Font, If(booShown, FontStyle.Underline, FontStyle.Regular))
                 OnRange(position, length, "font", Sub() SelectionFont = objFont)
             Else
-                Dim objBack = If(booShown, Blend(objIndicator.ForeColor, BackColor, objIndicator.Alpha), BackColor)
-                OnRange(position, length, "back", Sub() SelectionBackColor = objBack)
+                Dim objBack = If(booShown, Blend(objIndicator.ForeColor, BackColor, objIndicator.Alpha), Color.Empty)
+                OnRange(position, length, "back", Sub() FormatSelectionBackColor(objBack))
             End If
         End Sub
 
         Private Shared Function Blend(objFore As Color, objBack As Color, intAlpha As Integer) As Color
             Return Color.FromArgb((objFore.R * intAlpha + objBack.R * (255 - intAlpha)) \ 255, (objFore.G * intAlpha + objBack.G * (255 - intAlpha)) \ 255, (objFore.B * intAlpha + objBack.B * (255 - intAlpha)) \ 255)
         End Function
+
+        ''' <summary>
+        ''' Mono's SelectionBackColor only keeps the colour and paints nothing, so the selection's
+        ''' background is set in Mono's document as its own SelectionColor sets the foreground.
+        ''' </summary>
+        Private Sub FormatSelectionBackColor(objColour As Color)
+            Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+            Dim objDocument As Object = GetType(TextBoxBase).GetField("document", Flags).GetValue(Me)
+            Dim objStart As Object = objDocument.GetType.GetField("selection_start", Flags).GetValue(objDocument)
+            Dim objEnd As Object = objDocument.GetType.GetField("selection_end", Flags).GetValue(objDocument)
+            Dim fncMarker = Function(objMarker As Object, strField As String) objMarker.GetType.GetField(strField, Flags).GetValue(objMarker)
+            Dim objFormatText As MethodInfo = objDocument.GetType.GetMethod("FormatText", Flags, Nothing, {fncMarker(objStart, "line").GetType, GetType(Integer), fncMarker(objStart, "line").GetType, GetType(Integer), GetType(Font), GetType(Color), GetType(Color), objDocument.GetType.Assembly.GetType("System.Windows.Forms.FormatSpecified")}, Nothing)
+            objFormatText.Invoke(objDocument, {fncMarker(objStart, "line"), CInt(fncMarker(objStart, "pos")) + 1, fncMarker(objEnd, "line"), CInt(fncMarker(objEnd, "pos")) + 1, Nothing, Color.Empty, objColour, [Enum].ToObject(objFormatText.GetParameters(7).ParameterType, 2)})
+            Invalidate()
+        End Sub
 
         ''' <summary>Applies a selection format to a range and gives the selection back as it was.</summary>
         Private Sub OnRange(position As Integer, length As Integer, strAttribute As String, actFormat As Action)
@@ -307,6 +324,15 @@ Namespace ScintillaNET
                 Parent.Controls.Add(pnlMargin)
                 Parent.Controls.SetChildIndex(pnlMargin, Parent.Controls.GetChildIndex(Me) + 1)
             End If
+        End Sub
+
+        ''' <summary>
+        ''' Mono's disabled RichTextBox keeps the focus and takes typing; a disabled editor gives the
+        ''' focus to its form, as a disabled control does on Windows.
+        ''' </summary>
+        Protected Overrides Sub OnEnabledChanged(e As EventArgs)
+            MyBase.OnEnabledChanged(e)
+            If Not Enabled AndAlso Focused Then FindForm().Focus()
         End Sub
 
         Protected Overrides Sub OnVisibleChanged(e As EventArgs)
