@@ -275,11 +275,13 @@ Namespace ScintillaNET
         Private Sub FormatSelectionBackColor(objColour As Color)
             Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             Dim objDocument As Object = GetType(TextBoxBase).GetField("document", Flags).GetValue(Me)
-            Dim objStart As Object = objDocument.GetType.GetField("selection_start", Flags).GetValue(objDocument)
-            Dim objEnd As Object = objDocument.GetType.GetField("selection_end", Flags).GetValue(objDocument)
-            Dim fncMarker = Function(objMarker As Object, strField As String) objMarker.GetType.GetField(strField, Flags).GetValue(objMarker)
-            Dim objFormatText As MethodInfo = objDocument.GetType.GetMethod("FormatText", Flags, Nothing, {fncMarker(objStart, "line").GetType, GetType(Integer), fncMarker(objStart, "line").GetType, GetType(Integer), GetType(Font), GetType(Color), GetType(Color), objDocument.GetType.Assembly.GetType("System.Windows.Forms.FormatSpecified")}, Nothing)
-            objFormatText.Invoke(objDocument, {fncMarker(objStart, "line"), CInt(fncMarker(objStart, "pos")) + 1, fncMarker(objEnd, "line"), CInt(fncMarker(objEnd, "pos")) + 1, Nothing, Color.Empty, objColour, [Enum].ToObject(objFormatText.GetParameters(7).ParameterType, 2)})
+            Dim fncMarker = Function(strMarker As String, strField As String)
+                                Dim objMarker As Object = objDocument.GetType.GetField(strMarker, Flags).GetValue(objDocument)
+                                Return objMarker.GetType.GetField(strField, Flags).GetValue(objMarker)
+                            End Function
+            Dim objFormatText As MethodInfo = objDocument.GetType.GetMethod("FormatText", Flags)
+            ' Its positions count from 1, and 2 is the back colour among the formats it sets.
+            objFormatText.Invoke(objDocument, {fncMarker("selection_start", "line"), CInt(fncMarker("selection_start", "pos")) + 1, fncMarker("selection_end", "line"), CInt(fncMarker("selection_end", "pos")) + 1, Nothing, Color.Empty, objColour, [Enum].ToObject(objFormatText.GetParameters(7).ParameterType, 2)})
             Invalidate()
         End Sub
 
