@@ -82,9 +82,14 @@ Friend Module BoardStandIn
         Return CType(Member(objForm, "arrVariablesValue"), Dictionary(Of String, Decimal))
     End Function
 
-    ''' <summary>Runs SyvoTor.exe as a user starts it, with the board's stand-in attached, and gives its exit code.</summary>
+    ''' <summary>Starts SyvoTor.exe as a user starts it, with the board's stand-in attached.</summary>
+    Public Function StartProgram(strArguments As String) As Process
+        Return Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoTor.exe"), strArguments)) With {.UseShellExecute = False})
+    End Function
+
+    ''' <summary>Runs SyvoTor.exe as StartProgram does and gives its exit code.</summary>
     Public Function RunProgram(strArguments As String, Optional intSeconds As Integer = 30) As Integer
-        Using objProcess As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoTor.exe"), strArguments)) With {.UseShellExecute = False})
+        Using objProcess As Process = StartProgram(strArguments)
             If Not objProcess.WaitForExit(intSeconds * 1000) Then
                 objProcess.Kill()
                 Return -1

@@ -14,7 +14,7 @@ Public Class StartTests
     <Fact>
     Public Sub StartOpensTheFileGivenInACentredWindow()
         Dim strPath As String = SequenceFile("Wait 1 seconds")
-        Using objProgram As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}""", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoTor.exe"), strPath)) With {.UseShellExecute = False})
+        Using objProgram As Process = StartProgram(String.Format("""{0}""", strPath))
             Try
                 Dim objSearch As Process = Process.Start(New ProcessStartInfo("timeout", "20 xdotool search --sync --name ""^started - SyvoTor$"" getwindowgeometry --shell") With {.UseShellExecute = False, .RedirectStandardOutput = True})
                 Dim strGeometry As String = objSearch.StandardOutput.ReadToEnd()
@@ -31,7 +31,7 @@ Public Class StartTests
     <Fact>
     Public Sub KeysTypedWhilePlayingEndAWaitAreJumpedOnAndStop()
         Dim strPath As String = SequenceFile("Connect LED lamp to pin 13", "Draw circle at 0, 0 with radius 5", "Wait for keypress", "Jump to pressed if key a", "Stop", "Label pressed", "Activate lamp", "Wait 30 seconds")
-        Using objProgram As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" /autoplay", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoTor.exe"), strPath)) With {.UseShellExecute = False})
+        Using objProgram As Process = StartProgram(String.Format("""{0}"" /autoplay", strPath))
             Try
                 ' The keys go to whichever window and control hold the focus once the display window shows.
                 RunAndWait("timeout", "20 xdotool search --sync --onlyvisible --name ^Display$")
