@@ -69,7 +69,7 @@ Public Class frmDisplay
             ' The whole screen-sized bitmap is scaled into the window, leaving the last pixel row
             ' and column for the border.
             e.Graphics.DrawImage(objBitmap, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1), 0, 0, sizSize.Width, sizSize.Height, GraphicsUnit.Pixel)
-            e.Graphics.DrawRectangle(New Pen(SystemColors.ControlDark), New Rectangle(0, 0, Me.Width - 1, Me.Height - 1))
+            e.Graphics.DrawRectangle(SystemPens.ControlDark, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1))
         Else
             ' The bitmap matches the screen size, so when maximized it is drawn 1:1 without
             ' scaling.
@@ -163,11 +163,11 @@ Public Class frmDisplay
             Me.Hide()
         ElseIf e.X >= picMaximizeRestore.Left And e.Y < picMaximizeRestore.Top + picMaximizeRestore.Height Then
             MaximizeRestore()
-        Else
-            If booMouseDown Then
-                booMouseDown = False
-                objGlobalHook.Dispose()
-            End If
+        End If
+        ' The drag ends with the button's release, over the buttons too.
+        If booMouseDown Then
+            booMouseDown = False
+            objGlobalHook.Dispose()
         End If
     End Sub
 
@@ -281,6 +281,8 @@ Public Class frmDisplay
             sngAspectRatio = sizSize.Width / sizSize.Height
             pntOriginOffset = New Point(sizSize.Width / 2, sizSize.Height / 2)
             Me.Height = Me.Width / sngAspectRatio
+            If objGraphics IsNot Nothing Then objGraphics.Dispose()
+            If objBitmap IsNot Nothing Then objBitmap.Dispose()
             objBitmap = New Bitmap(sizSize.Width, sizSize.Height)
             objGraphics = Graphics.FromImage(objBitmap)
             RefreshDisplay(True)
@@ -306,7 +308,9 @@ Public Class frmDisplay
         If FullRefresh Then
             'clear display and redraw all objects
             BackColor = DisplayBackgroundColour
-            objGraphics.FillRectangle(New SolidBrush(DisplayBackgroundColour), New Rectangle(0, 0, objBitmap.Width - 1, objBitmap.Height - 1))
+            Using objBackgroundBrush As New SolidBrush(DisplayBackgroundColour)
+                objGraphics.FillRectangle(objBackgroundBrush, New Rectangle(0, 0, objBitmap.Width, objBitmap.Height))
+            End Using
             intStart = 0
         Else
             'draw new objects only
@@ -368,10 +372,13 @@ Public Class frmDisplay
                             ' Text is skipped when the stroke colour is transparent, even though
                             ' it is drawn in FontColour.
                             If Not .StrokeColour = Color.Transparent Then
-                                Dim objFont As New Font(.FontName, .FontSize, FontStyle.Regular)
-                                objGraphics.DrawString(.Text, objFont, New SolidBrush(.FontColour), .Point1)
+                                Using objFont As New Font(.FontName, .FontSize, FontStyle.Regular), objFontBrush As New SolidBrush(.FontColour)
+                                    objGraphics.DrawString(.Text, objFont, objFontBrush, .Point1)
+                                End Using
                             End If
                     End Select
+                    objPen.Dispose()
+                    objBrush.Dispose()
                 End With
             Next
         End If

@@ -99,7 +99,7 @@ Partial Public Class frmMain
         Dim strLineNumber As String
         strLineNumber = sciSequence.Lines.Count.ToString
         If strLineNumber.Length <> intCurrentLineNumberLength Then
-            sciSequence.Margins(0).Width = sciSequence.TextWidth(Style.LineNumber, StrDup(strLineNumber.Length, "9") + 2)
+            sciSequence.Margins(0).Width = sciSequence.TextWidth(Style.LineNumber, StrDup(strLineNumber.Length + 2, "9"))
             intCurrentLineNumberLength = strLineNumber.Length
         End If
     End Sub
@@ -149,7 +149,9 @@ Partial Public Class frmMain
                                 If sciSequence.Lines(intLine).Text.TrimStart.StartsWith("--") = True Then
                                     ' The length is IndexOf("-") + 2, so any leading indentation
                                     ' goes along with the "--". For example, "  --x" has IndexOf
-                                    ' 2, so 4 characters are deleted and "x" is left.
+                                    ' 2, so 4 characters are deleted and "x" is left. The
+                                    ' selection end moves back by as many.
+                                    intSelectionEnd -= sciSequence.Lines(intLine).Text.IndexOf("-") + 2
                                     sciSequence.DeleteRange(sciSequence.Lines(intLine).Position, sciSequence.Lines(intLine).Text.IndexOf("-") + 2)
                                 End If
                             End If
@@ -291,9 +293,12 @@ Partial Public Class frmMain
         Try
             Dim objWebRequest As WebRequest = WebRequest.Create("http://www.sequencer.example/download")
             Dim objResponseStream As Stream = objWebRequest.GetResponse.GetResponseStream
-            Dim objStreamReader As StreamReader = New StreamReader(objResponseStream)
-            ' Both meta tags must appear in this order, with no "<" between them.
-            Dim objMatch As Match = Regex.Match(objStreamReader.ReadToEnd, "<meta name=""current-software-version"" content=""(?<Version>[.0-9]+)"" />[^<]*?<meta name=""current-software-build"" content=""(?<Build>[.0-9]+)"" />")
+            Dim objMatch As Match
+            ' Closing the reader closes the response stream, and with it the response.
+            Using objStreamReader As StreamReader = New StreamReader(objResponseStream)
+                ' Both meta tags must appear in this order, with no "<" between them.
+                objMatch = Regex.Match(objStreamReader.ReadToEnd, "<meta name=""current-software-version"" content=""(?<Version>[.0-9]+)"" />[^<]*?<meta name=""current-software-build"" content=""(?<Build>[.0-9]+)"" />")
+            End Using
             If objMatch.Success Then
                 ' CurrentDeployment throws when the app is not network deployed. The Catch below
                 ' logs that as a failed check.

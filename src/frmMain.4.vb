@@ -697,7 +697,7 @@ Partial Public Class frmMain
                                 ElseIf .Parameters.ContainsKey("Brightness") Then
                                     Select Case .Parameters("Brightness")
                                         Case 0 : bytSerialPortBrightness = 0
-                                        Case intClockTimePlaying : bytSerialPortBrightness = 2
+                                        Case 20 : bytSerialPortBrightness = 2
                                         ' Literal brightness values match the same bands as the
                                         ' variable thresholds, and any other literal gives full
                                         ' level 7.
@@ -1928,11 +1928,13 @@ Partial Public Class frmMain
                             Dim intRightPixelPosition As Integer
                             Dim intPixelX As Integer
                             Dim intPixelY As Integer
+                            gfxTextCanvas.Dispose()
+                            bmpTextCanvas.Dispose()
                             bmpTextCanvas = New Bitmap(sizTextSize.Width, sizTextSize.Height)
                             gfxTextCanvas = Graphics.FromImage(bmpTextCanvas)
                             ' Text is drawn in white, so any pixel with a non-zero colour channel
                             ' counts as part of the glyphs.
-                            gfxTextCanvas.DrawString(udtWriteObject.Text, fntWritingObjectFont, New SolidBrush(Color.White), 0, 0)
+                            gfxTextCanvas.DrawString(udtWriteObject.Text, fntWritingObjectFont, Brushes.White, 0, 0)
                             'Find first column of pixels containing text (columns start at 0)
                             Dim booFirstPixelFound As Object = False
                             ' Scans column by column from the left and leaves the outer loop at
@@ -1975,6 +1977,9 @@ Partial Public Class frmMain
                                 sizTextSize.Width = intRightPixelPosition - intLeftPixelPosition
                             End If
                         End If
+                        fntWritingObjectFont.Dispose()
+                        gfxTextCanvas.Dispose()
+                        bmpTextCanvas.Dispose()
                         'Adjust the position according to the text alignment
                         If .Parameters.ContainsKey("Centred") Then
                             ' Centred text moves left by half the width and down by half the

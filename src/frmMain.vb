@@ -378,7 +378,7 @@ Partial Public Class frmMain
                 .Indicators(8).ForeColor = Color.Red
                 .Indicators(8).OutlineAlpha = 50
                 .Indicators(8).Alpha = 30
-                .Margins(0).Width = sciSequence.TextWidth(Style.LineNumber, StrDup(intCurrentLineNumberLength, "9") + intLineNumberPadding)
+                .Margins(0).Width = sciSequence.TextWidth(Style.LineNumber, StrDup(intCurrentLineNumberLength + intLineNumberPadding, "9"))
             End With
 
             ' Show version and check for updates
@@ -477,7 +477,7 @@ Partial Public Class frmMain
     Private Sub frmMain_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
 
         Select Case e.KeyCode
-            Case Keys.ShiftKey, Keys.ControlKey, Keys.Alt
+            Case Keys.ShiftKey, Keys.ControlKey, Keys.Menu
                 ' Ignore modifier keys
             Case Keys.Escape
                 StopAction()

@@ -86,20 +86,29 @@ Public Class EditorTests
 
     <Fact>
     Public Sub CtrlMinusCommentsAndUncommentsTheSelectedLines()
-        Dim objForm As Form = NewMainForm("Wait 1 seconds" & vbLf & "Wait 2 seconds" & vbLf & "Wait 3 seconds")
+        Dim objForm As Form = NewMainForm("Wait 1 seconds" & vbLf & "Wait 2 seconds" & vbLf & "--Wait 3 seconds")
         Dim objEditor = Editor(objForm)
         objEditor.SelectionStart = 0
         objEditor.SelectionEnd = objEditor.Lines(2).Position
         PressKey(objEditor, Keys.Control Or Keys.OemMinus)
-        Assert.Equal("--Wait 1 seconds" & vbLf & "--Wait 2 seconds" & vbLf & "Wait 3 seconds", objEditor.Text)
+        Assert.Equal("--Wait 1 seconds" & vbLf & "--Wait 2 seconds" & vbLf & "--Wait 3 seconds", objEditor.Text)
+        ' The selection still ends at the start of the third line, which stays commented.
         PressKey(objEditor, Keys.Control Or Keys.OemMinus)
-        Assert.Equal("Wait 1 seconds" & vbLf & "Wait 2 seconds" & vbLf & "Wait 3 seconds", objEditor.Text)
+        Assert.Equal("Wait 1 seconds" & vbLf & "Wait 2 seconds" & vbLf & "--Wait 3 seconds", objEditor.Text)
     End Sub
 
     <Fact>
-    Public Sub F11MaximizesTheDisplayWindow()
+    Public Sub TheCloseButtonAndF11HideAndMaximizeTheDisplayWindow()
         Dim objForm As Form = NewMainForm()
         Dim objDisplay As Form = CType(Member(objForm, "objDisplay"), Form)
+        objDisplay.Show(objForm)
+        Dim pntLocation As Point = objDisplay.Location
+        ' A click in the close button's corner hides the window, which then lets go of the pointer.
+        MovePointer(New Point(100, 100))
+        Click(objDisplay, CType(Member(objDisplay, "picClose"), Control).Left, 3)
+        Assert.False(objDisplay.Visible)
+        MovePointer(New Point(200, 200))
+        Assert.Equal(pntLocation, objDisplay.Location)
         PressKey(Editor(objForm), Keys.F11)
         Assert.True(objDisplay.Visible)
         ' Mono keeps reporting a borderless window as Normal once the window manager has

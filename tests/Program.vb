@@ -80,6 +80,22 @@ Friend Module Program
         objControl.GetType.GetMethod("OnKeyUp", Flags).Invoke(objControl, {objArgs})
     End Sub
 
+    Public Sub Click(objControl As Control, intX As Integer, intY As Integer)
+        Dim objArgs As New MouseEventArgs(MouseButtons.Left, 1, intX, intY, 0)
+        objControl.GetType.GetMethod("OnMouseDown", Flags).Invoke(objControl, {objArgs})
+        objControl.GetType.GetMethod("OnMouseUp", Flags).Invoke(objControl, {objArgs})
+    End Sub
+
+    ''' <summary>Moves the pointer and lets the program's timers run for a moment.</summary>
+    Public Sub MovePointer(pntTo As Point)
+        Cursor.Position = pntTo
+        Dim datEnd As Date = Now.AddMilliseconds(300)
+        Do Until Now > datEnd
+            Application.DoEvents()
+            Threading.Thread.Sleep(5)
+        Loop
+    End Sub
+
     ''' <summary>
     ''' Runs the action, answering the first modal dialog that it opens with the button named
     ''' (after typing the file name, if one is given), and gives that dialog's caption.
