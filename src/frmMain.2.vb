@@ -99,7 +99,7 @@ Partial Public Class frmMain
         Dim strLineNumber As String
         strLineNumber = sciSequence.Lines.Count.ToString
         If strLineNumber.Length <> intCurrentLineNumberLength Then
-            sciSequence.Margins(0).Width = sciSequence.TextWidth(Style.LineNumber, StrDup(strLineNumber.Length + 2, "9"))
+            sciSequence.Margins(0).Width = sciSequence.TextWidth(Style.LineNumber, StrDup(strLineNumber.Length + intLineNumberPadding, "9"))
             intCurrentLineNumberLength = strLineNumber.Length
         End If
     End Sub
@@ -151,8 +151,9 @@ Partial Public Class frmMain
                                     ' goes along with the "--". For example, "  --x" has IndexOf
                                     ' 2, so 4 characters are deleted and "x" is left. The
                                     ' selection end moves back by as many.
-                                    intSelectionEnd -= sciSequence.Lines(intLine).Text.IndexOf("-") + 2
-                                    sciSequence.DeleteRange(sciSequence.Lines(intLine).Position, sciSequence.Lines(intLine).Text.IndexOf("-") + 2)
+                                    Dim intCommentLength As Integer = sciSequence.Lines(intLine).Text.IndexOf("-") + 2
+                                    intSelectionEnd -= intCommentLength
+                                    sciSequence.DeleteRange(sciSequence.Lines(intLine).Position, intCommentLength)
                                 End If
                             End If
                         Next

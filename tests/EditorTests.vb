@@ -103,7 +103,8 @@ Public Class EditorTests
         Dim objDisplay As Form = CType(Member(objForm, "objDisplay"), Form)
         objDisplay.Show(objForm)
         Dim pntLocation As Point = objDisplay.Location
-        ' A click in the close button's corner hides the window, which then lets go of the pointer.
+        ' A click in the close button's corner hides the window, which then lets go of the pointer:
+        ' a later move of the pointer leaves it where it was.
         MovePointer(New Point(100, 100))
         Click(objDisplay, CType(Member(objDisplay, "picClose"), Control).Left, 3)
         Assert.False(objDisplay.Visible)

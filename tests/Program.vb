@@ -90,10 +90,7 @@ Friend Module Program
     Public Sub MovePointer(pntTo As Point)
         Cursor.Position = pntTo
         Dim datEnd As Date = Now.AddMilliseconds(300)
-        Do Until Now > datEnd
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        Loop
+        Pump(Function() Now > datEnd)
     End Sub
 
     ''' <summary>
