@@ -8,11 +8,8 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub PlayCurrentLine()
 
-        'Whether to play all commands from the start
-        Dim booPlayAllCommands As Boolean = booPlayAll
-
-        'Analysing playback mode
-        If booPlayAllCommands Then
+        'Analysing playback mode: whether to play all commands from the start
+        If booPlayAll Then
 
             'Playing all commands, define start state
             intCurrentLine = 0
@@ -910,40 +907,40 @@ Partial Public Class frmMain
                                         ' Peek tests the oldest queued key without removing it.
                                         ' Names that share a code match the same key: Enter and
                                         ' Return, FullStop and Period, Hash and Pound. Slash also
-                                        ' accepts the keypad code 111.
+                                        ' accepts the keypad's Divide key.
                                         Case "Any" : booExpressionResult = True
-                                        Case "Apostrophe" : booExpressionResult = (arrKeysPressed.Peek = 192)
-                                        Case "Asterisk" : booExpressionResult = (arrKeysPressed.Peek = 106)
-                                        Case "Backslash" : booExpressionResult = (arrKeysPressed.Peek = 220)
-                                        Case "Backspace" : booExpressionResult = (arrKeysPressed.Peek = 8)
-                                        Case "Comma" : booExpressionResult = (arrKeysPressed.Peek = 188)
-                                        Case "Delete" : booExpressionResult = (arrKeysPressed.Peek = 46)
-                                        Case "Down" : booExpressionResult = (arrKeysPressed.Peek = 40)
-                                        Case "End" : booExpressionResult = (arrKeysPressed.Peek = 35)
-                                        Case "Enter" : booExpressionResult = (arrKeysPressed.Peek = 13)
-                                        Case "Equals" : booExpressionResult = (arrKeysPressed.Peek = 187)
-                                        Case "FullStop" : booExpressionResult = (arrKeysPressed.Peek = 190)
-                                        Case "GraveAccent" : booExpressionResult = (arrKeysPressed.Peek = 223)
-                                        Case "Hash" : booExpressionResult = (arrKeysPressed.Peek = 222)
-                                        Case "Home" : booExpressionResult = (arrKeysPressed.Peek = 36)
-                                        Case "Hyphen" : booExpressionResult = (arrKeysPressed.Peek = 189)
-                                        Case "Insert" : booExpressionResult = (arrKeysPressed.Peek = 45)
-                                        Case "Left" : booExpressionResult = (arrKeysPressed.Peek = 37)
-                                        Case "LeftSquareBracket" : booExpressionResult = (arrKeysPressed.Peek = 219)
-                                        Case "Minus" : booExpressionResult = (arrKeysPressed.Peek = 109)
-                                        Case "PageDown" : booExpressionResult = (arrKeysPressed.Peek = 34)
-                                        Case "PageUp" : booExpressionResult = (arrKeysPressed.Peek = 33)
-                                        Case "Period" : booExpressionResult = (arrKeysPressed.Peek = 190)
-                                        Case "Plus" : booExpressionResult = (arrKeysPressed.Peek = 107)
-                                        Case "Pound" : booExpressionResult = (arrKeysPressed.Peek = 222)
-                                        Case "Return" : booExpressionResult = (arrKeysPressed.Peek = 13)
-                                        Case "Right" : booExpressionResult = (arrKeysPressed.Peek = 39)
-                                        Case "RightSquareBracket" : booExpressionResult = (arrKeysPressed.Peek = 221)
-                                        Case "Semicolon" : booExpressionResult = (arrKeysPressed.Peek = 186)
-                                        Case "Slash" : booExpressionResult = ((arrKeysPressed.Peek = 191) Or (arrKeysPressed.Peek = 111))
-                                        Case "Space" : booExpressionResult = (arrKeysPressed.Peek = 32)
-                                        Case "Tab" : booExpressionResult = (arrKeysPressed.Peek = 9)
-                                        Case "Up" : booExpressionResult = (arrKeysPressed.Peek = 38)
+                                        Case "Apostrophe" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem3)
+                                        Case "Asterisk" : booExpressionResult = (arrKeysPressed.Peek = Keys.Multiply)
+                                        Case "Backslash" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem5)
+                                        Case "Backspace" : booExpressionResult = (arrKeysPressed.Peek = Keys.Back)
+                                        Case "Comma" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oemcomma)
+                                        Case "Delete" : booExpressionResult = (arrKeysPressed.Peek = Keys.Delete)
+                                        Case "Down" : booExpressionResult = (arrKeysPressed.Peek = Keys.Down)
+                                        Case "End" : booExpressionResult = (arrKeysPressed.Peek = Keys.End)
+                                        Case "Enter" : booExpressionResult = (arrKeysPressed.Peek = Keys.Enter)
+                                        Case "Equals" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oemplus)
+                                        Case "FullStop" : booExpressionResult = (arrKeysPressed.Peek = Keys.OemPeriod)
+                                        Case "GraveAccent" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem8)
+                                        Case "Hash" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem7)
+                                        Case "Home" : booExpressionResult = (arrKeysPressed.Peek = Keys.Home)
+                                        Case "Hyphen" : booExpressionResult = (arrKeysPressed.Peek = Keys.OemMinus)
+                                        Case "Insert" : booExpressionResult = (arrKeysPressed.Peek = Keys.Insert)
+                                        Case "Left" : booExpressionResult = (arrKeysPressed.Peek = Keys.Left)
+                                        Case "LeftSquareBracket" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem4)
+                                        Case "Minus" : booExpressionResult = (arrKeysPressed.Peek = Keys.Subtract)
+                                        Case "PageDown" : booExpressionResult = (arrKeysPressed.Peek = Keys.PageDown)
+                                        Case "PageUp" : booExpressionResult = (arrKeysPressed.Peek = Keys.PageUp)
+                                        Case "Period" : booExpressionResult = (arrKeysPressed.Peek = Keys.OemPeriod)
+                                        Case "Plus" : booExpressionResult = (arrKeysPressed.Peek = Keys.Add)
+                                        Case "Pound" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem7)
+                                        Case "Return" : booExpressionResult = (arrKeysPressed.Peek = Keys.Return)
+                                        Case "Right" : booExpressionResult = (arrKeysPressed.Peek = Keys.Right)
+                                        Case "RightSquareBracket" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem6)
+                                        Case "Semicolon" : booExpressionResult = (arrKeysPressed.Peek = Keys.Oem1)
+                                        Case "Slash" : booExpressionResult = ((arrKeysPressed.Peek = Keys.Oem2) Or (arrKeysPressed.Peek = Keys.Divide))
+                                        Case "Space" : booExpressionResult = (arrKeysPressed.Peek = Keys.Space)
+                                        Case "Tab" : booExpressionResult = (arrKeysPressed.Peek = Keys.Tab)
+                                        Case "Up" : booExpressionResult = (arrKeysPressed.Peek = Keys.Up)
                                         ' Any other key name is compared by the character code of
                                         ' its first character.
                                         Case Else : booExpressionResult = (arrKeysPressed.Peek = Asc(.Parameters("Key"))) 'Key specifed as (single) character
@@ -1268,7 +1265,7 @@ Partial Public Class frmMain
                                     Case "Absolute"
                                         ' Absolute, Ceiling, Floor and Round stay in Decimal; the
                                         ' trigonometric functions go through Double.
-                                        arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Abs(CDec(decOperandA)))
+                                        arrVariablesValue(CStr(.Parameters("Name"))) = Math.Abs(CDec(decOperandA))
                                     Case "Arccosine"
                                         ' Inverse functions return degrees; for example, Arcsine
                                         ' 0.5 gives 30 within Double precision.
@@ -1278,18 +1275,18 @@ Partial Public Class frmMain
                                     Case "Arctangent"
                                         arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Atan(CDbl(decOperandA)) * (180 / Math.PI))
                                     Case "Ceiling"
-                                        arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Ceiling(CDec(decOperandA)))
+                                        arrVariablesValue(CStr(.Parameters("Name"))) = Math.Ceiling(CDec(decOperandA))
                                     Case "Cosine"
                                         ' Angles are taken in degrees; for example, Sine 30 gives
                                         ' 0.5 within Double precision.
                                         arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Cos(CDbl(decOperandA) / (180 / Math.PI)))
                                     Case "Floor"
-                                        arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Floor(CDec(decOperandA)))
+                                        arrVariablesValue(CStr(.Parameters("Name"))) = Math.Floor(CDec(decOperandA))
                                     Case "Round"
                                         ' Halves round away from zero, so 2.5 gives 3 and -2.5
                                         ' gives -3. This differs from the default rounding used
                                         ' for potentiometer readings.
-                                        arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Round(CDec(decOperandA), 0, MidpointRounding.AwayFromZero))
+                                        arrVariablesValue(CStr(.Parameters("Name"))) = Math.Round(CDec(decOperandA), 0, MidpointRounding.AwayFromZero)
                                     Case "Sine"
                                         arrVariablesValue(CStr(.Parameters("Name"))) = CDec(Math.Sin(CDbl(decOperandA) / (180 / Math.PI)))
                                     Case "Square Root"
@@ -1655,7 +1652,7 @@ Partial Public Class frmMain
                             If (Not booExpressionResult) And ((arrCommands(intCurrentLine).Parameters("Variant") = "Device") Or (arrCommands(intCurrentLine).Parameters("Variant") = "Time") Or (arrCommands(intCurrentLine).Parameters("Variant") = "DeviceAndTime")) Then
                                 ' Only a space at the head of the queue interrupts, and it is
                                 ' consumed so that a later Jump does not see it.
-                                If arrKeysPressed.Count > 0 AndAlso arrKeysPressed.Peek = 32 Then
+                                If arrKeysPressed.Count > 0 AndAlso arrKeysPressed.Peek = Keys.Space Then
                                     booExpressionResult = True
                                     booWaiting = False
                                     arrKeysPressed.Dequeue()
@@ -1881,7 +1878,7 @@ Partial Public Class frmMain
                             ' Elements starting with a double quote are literals with only that
                             ' leading quote removed. Other elements are variable names, shown as ?
                             ' when undeclared.
-                            If lstTextElements(intElementIndex).StartsWith(Chr(34)) Then 'Literal string
+                            If lstTextElements(intElementIndex).StartsWith(ControlChars.Quote) Then 'Literal string
                                 sbWritingObjectText.Append(lstTextElements(intElementIndex).Substring(1))
                             Else 'Variable value
                                 If arrVariablesValue.ContainsKey(lstTextElements(intElementIndex)) Then
@@ -1917,7 +1914,7 @@ Partial Public Class frmMain
                         ' this object.
                         udtWriteObject.ClearPoint = udtWriteObject.Point1 'Used for tracking text written to current display image
                         'Find size of text written on image
-                        Dim fntWritingObjectFont As New Font(udtWriteObject.FontName, CSng(udtWriteObject.FontSize), FontStyle.Regular)
+                        Dim fntWritingObjectFont As New Font(udtWriteObject.FontName, udtWriteObject.FontSize, FontStyle.Regular)
                         ' MeasureString includes padding around the glyphs; the pixel scan below
                         ' finds the blank columns actually drawn.
                         Dim sizTextSize As Size = gfxTextCanvas.MeasureString(udtWriteObject.Text, fntWritingObjectFont).ToSize
@@ -1936,7 +1933,7 @@ Partial Public Class frmMain
                             ' counts as part of the glyphs.
                             gfxTextCanvas.DrawString(udtWriteObject.Text, fntWritingObjectFont, Brushes.White, 0, 0)
                             'Find first column of pixels containing text (columns start at 0)
-                            Dim booFirstPixelFound As Object = False
+                            Dim booFirstPixelFound As Boolean = False
                             ' Scans column by column from the left and leaves the outer loop at
                             ' the first column holding a drawn pixel. X then moves left by that
                             ' many blank columns plus one; for example, 3 blank columns shift it
