@@ -42,7 +42,7 @@ Public Class frmDisplay
     ''' <summary>
     ''' Starting at 0x0 makes the first SetupDisplay call always build the bitmap.
     ''' </summary>
-    Private sizSize As Size = New Size(0, 0)
+    Private sizScreenSize As Size = New Size(0, 0)
     Private sngAspectRatio As Single
     Private booFirstTimeVisible As Boolean = True
 
@@ -68,7 +68,7 @@ Public Class frmDisplay
             e.Graphics.InterpolationMode = InterpolationMode.HighQualityBicubic
             ' The whole screen-sized bitmap is scaled into the window, leaving the last pixel row
             ' and column for the border.
-            e.Graphics.DrawImage(objBitmap, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1), 0, 0, sizSize.Width, sizSize.Height, GraphicsUnit.Pixel)
+            e.Graphics.DrawImage(objBitmap, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1), 0, 0, sizScreenSize.Width, sizScreenSize.Height, GraphicsUnit.Pixel)
             e.Graphics.DrawRectangle(SystemPens.ControlDark, New Rectangle(0, 0, Me.Width - 1, Me.Height - 1))
         Else
             ' The bitmap matches the screen size, so when maximized it is drawn 1:1 without
@@ -82,7 +82,7 @@ Public Class frmDisplay
             booFirstTimeVisible = False
             ' The window is placed only on first showing, 40 px in from frmMain's right edge and
             ' 62 px up from its bottom. Later showings keep the last bounds.
-            Me.Bounds = New Rectangle(frmMain.Left + frmMain.Width - intInitialWindowWidth - intInitialWindowPositionOffsetX, frmMain.Top + frmMain.Height - (400 / sngAspectRatio) - intInitialWindowPositionOffsetY, intInitialWindowWidth, (400 / sngAspectRatio))
+            Me.Bounds = New Rectangle(frmMain.Left + frmMain.Width - intInitialWindowWidth - intInitialWindowPositionOffsetX, frmMain.Top + frmMain.Height - (intInitialWindowWidth / sngAspectRatio) - intInitialWindowPositionOffsetY, intInitialWindowWidth, (intInitialWindowWidth / sngAspectRatio))
         End If
     End Sub
 
@@ -178,12 +178,12 @@ Public Class frmDisplay
                 ' the aspect ratio.
                 If e.X - Me.Left + pntMouseOffset.X < intInitialWindowWidth Then
                     If Me.Width > intInitialWindowWidth Then
-                        Me.Bounds = New Rectangle(Me.Left, Me.Top, intInitialWindowWidth, (400 / sngAspectRatio))
+                        Me.Bounds = New Rectangle(Me.Left, Me.Top, intInitialWindowWidth, (intInitialWindowWidth / sngAspectRatio))
                         Me.Refresh()
                     End If
-                ElseIf e.X - Me.Left + pntMouseOffset.X > sizSize.Width Then
-                    If Me.Width < sizSize.Width Then
-                        Me.Bounds = New Rectangle(Me.Left, Me.Top, sizSize.Width, sizSize.Width / sngAspectRatio)
+                ElseIf e.X - Me.Left + pntMouseOffset.X > sizScreenSize.Width Then
+                    If Me.Width < sizScreenSize.Width Then
+                        Me.Bounds = New Rectangle(Me.Left, Me.Top, sizScreenSize.Width, sizScreenSize.Width / sngAspectRatio)
                         Me.Refresh()
                     End If
                 Else
@@ -233,12 +233,12 @@ Public Class frmDisplay
         If Me.WindowState = FormWindowState.Maximized Then
             Me.WindowState = FormWindowState.Normal
             ' On restore the window is shrunk to fit the screen, keeping the aspect ratio.
-            If Me.Width > sizSize.Width Then
-                Me.Bounds = New Rectangle(Me.Left, Me.Top, sizSize.Width, sizSize.Width / sngAspectRatio)
+            If Me.Width > sizScreenSize.Width Then
+                Me.Bounds = New Rectangle(Me.Left, Me.Top, sizScreenSize.Width, sizScreenSize.Width / sngAspectRatio)
                 Me.Refresh()
             End If
-            If Me.Height > sizSize.Height Then
-                Me.Bounds = New Rectangle(Me.Left, Me.Top, sizSize.Height * sngAspectRatio, sizSize.Height)
+            If Me.Height > sizScreenSize.Height Then
+                Me.Bounds = New Rectangle(Me.Left, Me.Top, sizScreenSize.Height * sngAspectRatio, sizScreenSize.Height)
                 Me.Refresh()
             End If
         Else
@@ -275,15 +275,15 @@ Public Class frmDisplay
     Private Sub SetupDisplay(ByVal objScreen As Screen)
         ' The bitmap is rebuilt only when the screen size differs. A new bitmap starts blank, so
         ' everything is redrawn.
-        If Not objScreen.Bounds.Width = sizSize.Width Or Not objScreen.Bounds.Height = sizSize.Height Then
-            sizSize = New Size(objScreen.Bounds.Width, objScreen.Bounds.Height)
+        If Not objScreen.Bounds.Width = sizScreenSize.Width Or Not objScreen.Bounds.Height = sizScreenSize.Height Then
+            sizScreenSize = New Size(objScreen.Bounds.Width, objScreen.Bounds.Height)
             ' Example: 1920/1080 gives about 1.78, so a 400 px wide window is 225 px high.
-            sngAspectRatio = sizSize.Width / sizSize.Height
-            pntOriginOffset = New Point(sizSize.Width / 2, sizSize.Height / 2)
+            sngAspectRatio = sizScreenSize.Width / sizScreenSize.Height
+            pntOriginOffset = New Point(sizScreenSize.Width / 2, sizScreenSize.Height / 2)
             Me.Height = Me.Width / sngAspectRatio
             If objGraphics IsNot Nothing Then objGraphics.Dispose()
             If objBitmap IsNot Nothing Then objBitmap.Dispose()
-            objBitmap = New Bitmap(sizSize.Width, sizSize.Height)
+            objBitmap = New Bitmap(sizScreenSize.Width, sizScreenSize.Height)
             objGraphics = Graphics.FromImage(objBitmap)
             RefreshDisplay(True)
         End If
