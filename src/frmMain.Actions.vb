@@ -1,12 +1,8 @@
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 Imports System.Text.RegularExpressions
 Imports System.Deployment.Application
-Imports System.ComponentModel
 Imports ScintillaNET
-Imports System.Timers
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -121,7 +117,7 @@ Partial Public Class frmMain
                     Me.BeginInvoke(New Action(AddressOf NewAction))     ' New
                     e.SuppressKeyPress = True
                 Case Keys.L
-                    StartLogging()
+                    ToggleLogging()
                     e.SuppressKeyPress = True
                 Case Keys.O
                     Me.BeginInvoke(New Action(AddressOf OpenAction))    ' Open
@@ -321,7 +317,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' This toggles logging. Each start picks a new timestamped file, and stopping clears the path.
     ''' </summary>
-    Private Sub StartLogging()
+    Private Sub ToggleLogging()
         If String.IsNullOrEmpty(strLogPath) Then
             ' The separator is added only when the Documents path lacks a trailing backslash.
             If Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments).EndsWith("\") Then

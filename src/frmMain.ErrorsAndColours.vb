@@ -1,5 +1,4 @@
 Imports System.Text.RegularExpressions
-Imports ScintillaNET
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form

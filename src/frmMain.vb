@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.Deployment.Application
 Imports System.IO
 Imports System.Threading
@@ -612,7 +611,7 @@ Partial Public Class frmMain
         PreviewAction()
     End Sub
 
-    Private Sub btnLogging_Click(sender As Object, e As EventArgs) Handles btnLog.Click
+    Private Sub btnLog_Click(sender As Object, e As EventArgs) Handles btnLog.Click
         Try
             Cursor = Cursors.AppStarting
             ' Opening the log is best effort. A failure is ignored, and the cursor is always
